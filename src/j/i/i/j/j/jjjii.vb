@@ -1,0 +1,319 @@
+Option Strict On
+Namespace j.i.i.j.j
+''' <summary>
+''' Searches parameters for curves over a binary field of a given bit length.
+''' </summary>
+Friend Class CurveParameterSearch : Implements System.ICloneable
+#Region " Member Variables"
+    ''' <summary>
+    ''' Bit length of the field.
+    ''' </summary>
+    Private bitLength As UInt32
+    Private reductionTerms As UInt32
+    Private minimumOrder As UInt32
+    Private maximumOrder As UInt32
+    Private orderTable() As UInt32
+    ''' <summary>
+    ''' Product of the small primes.
+    ''' </summary>
+    Private smallPrimeProduct As Global.j.j.j.i.jiiji
+#End Region
+#Region " Constructor"
+    Protected Sub New(ByVal source As CurveParameterSearch)
+        bitLength = source.bitLength
+        reductionTerms = source.reductionTerms
+        minimumOrder = source.minimumOrder
+        maximumOrder = source.maximumOrder
+        orderTable = DirectCast(source.orderTable.Clone(), UInt32())
+        smallPrimeProduct = DirectCast(source.smallPrimeProduct.Clone(), Global.j.j.j.i.jiiji)
+    End Sub
+
+    Public Sub New(ByVal bits As UInt32)
+        bitLength = bits
+        Dim fieldSize As UInt32 = 1UI << CInt(bits)
+        Dim bound As UInt32 = 1UI << CInt((bits + 1UI) \ 2UI)
+        If bits > 16UI Then Exit Sub
+
+        orderTable = Nothing
+
+        reductionTerms = Me.FindReductionTerms(bits)
+
+        If reductionTerms = 0UI Then Exit Sub
+
+        Dim counter As New Global.j.j.i.j.j.jijjij(bits, reductionTerms)
+
+        minimumOrder = fieldSize - 2UI * bound
+        maximumOrder = fieldSize + 2UI * bound
+        Dim orders() As UInt32 = counter.jiji()
+
+        orderTable = New UInt32(CInt(maximumOrder - minimumOrder)) {}
+
+        Dim order As UInt32 = minimumOrder
+        While order <= maximumOrder
+            orderTable(CInt(order - minimumOrder)) = 0UI
+            order += 1UI
+        End While
+
+        Dim index As UInt32
+        index = 1UI
+        While index < fieldSize
+            order = orders(CInt(index))
+            If orderTable(CInt(order - minimumOrder)) = 0UI Then
+                orderTable(CInt(order - minimumOrder)) = index
+            End If
+            index += 1UI
+        End While
+
+        Dim primes As New Global.j.j.i.j.i.jijijj(1000UI)
+        smallPrimeProduct = CType(1UI, Global.j.j.j.i.jiiji)
+        Dim k As UInt32 = 0UI
+        While k < primes.jiijjiji
+            smallPrimeProduct *= CType(primes.jiijjijj(CInt(k)), Global.j.j.j.i.jiiji)
+            k += 1UI
+        End While
+    End Sub
+#End Region
+#Region " Methods"
+    ''' <summary>
+    ''' Returns a value indicating whether the passed number is prime.
+    ''' </summary>
+    ''' <param name="n">the integer to test for primality</param>
+    Private Shared Function IsPrime(ByVal n As UInt32) As Boolean
+        Dim f As UInt32 = 2UI
+        While f * f <= n
+            If n Mod f = 0UI Then Return False
+            f += 1UI
+        End While
+        Return True
+    End Function
+
+#Region " Helper Methods"
+    ''' <summary>
+    ''' Polynomial division with remainder.
+    ''' </summary>
+    ''' <returns>The remainder of the division.</returns>
+    Private Shared Function PolynomialMod(ByVal dividend As Global.j.j.j.i.jiiji, ByVal divisor As Global.j.j.j.i.jiiji) As Global.j.j.j.i.jiiji
+        Dim n As UInt32 = divisor.jijj() - 1UI
+        Dim f As Global.j.j.j.i.jiiji = dividend
+        Do
+            Dim length As UInt32 = f.jijj()
+            If length <= n Then Exit Do
+            f = f Xor (divisor << (CInt(length - n) - 1))
+        Loop
+        Return f
+    End Function
+
+    ''' <summary>
+    ''' Multiplies polynomial <paramref name="p"/> by polynomial <paramref name="n"/> over GF(2).
+    ''' </summary>
+    Private Shared Function PolynomialMultiply(ByVal p As Global.j.j.j.i.jiiji, ByVal n As Global.j.j.j.i.jiiji) As Global.j.j.j.i.jiiji
+        Dim f As Global.j.j.j.i.jiiji = CType(0UI, Global.j.j.j.i.jiiji)
+        Dim o As UInt32 = n.jijj()
+        Dim t As UInt32 = 0UI
+        While t < o
+            If n.jijj(t) <> 0 Then f = f Xor (p << CInt(t))
+            t += 1UI
+        End While
+        Return f
+    End Function
+
+    ''' <summary>
+    ''' Computes the greatest common divisor of the polynomials <paramref name="f"/> and <paramref name="g"/>.
+    ''' </summary>
+    Private Shared Function PolynomialGcd(ByVal f As Global.j.j.j.i.jiiji, ByVal g As Global.j.j.j.i.jiiji) As Global.j.j.j.i.jiiji
+        Dim x As Global.j.j.j.i.jiiji = f
+        Dim y As Global.j.j.j.i.jiiji = g
+        Do While y <> CType(0UI, Global.j.j.j.i.jiiji)
+            Dim z As Global.j.j.j.i.jiiji = CurveParameterSearch.PolynomialMod(x, y)
+            x = y
+            y = z
+        Loop
+        Return x
+
+    End Function
+
+    ''' <summary>
+    ''' Determines whether a polynomial <paramref name="f"/> is irreducible over GF(2).
+    ''' </summary>
+    Private Shared Function IsIrreducible(ByVal f As Global.j.j.j.i.jiiji) As Boolean
+        Dim n As UInt32 = f.jijj() - 1UI
+        Dim k As Global.j.j.j.i.jiiji = CType(2UI, Global.j.j.j.i.jiiji)
+        Dim i As UInt32 = 1UI
+        While i < n
+            k = CurveParameterSearch.PolynomialMod(CurveParameterSearch.PolynomialMultiply(k, k), f)
+            Dim g As Global.j.j.j.i.jiiji = CurveParameterSearch.PolynomialGcd(k Xor CType(2UI, Global.j.j.j.i.jiiji), f)
+            If g <> CType(1UI, Global.j.j.j.i.jiiji) Then Return False
+            i += 1UI
+        End While
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Computes the power of a polynomial modulo another polynomial.
+    ''' </summary>
+    ''' <param name="a">Base polynomial</param>
+    ''' <param name="n">Exponent</param>
+    ''' <param name="m">The modulus to reduce to</param>
+    Private Shared Function PolynomialPowerMod(ByVal a As Global.j.j.j.i.jiiji, ByVal n As Global.j.j.j.i.jiiji, ByVal m As Global.j.j.j.i.jiiji) As Global.j.j.j.i.jiiji
+        Dim p As Global.j.j.j.i.jiiji = CType(1UI, Global.j.j.j.i.jiiji)
+        Dim t As UInt32 = 0UI
+        While t < n.jijj()
+            If n.jijj(t) <> 0 Then p = CurveParameterSearch.PolynomialMod(CurveParameterSearch.PolynomialMultiply(p, a), m)
+            a = CurveParameterSearch.PolynomialMod(CurveParameterSearch.PolynomialMultiply(a, a), m)
+            t += 1UI
+        End While
+        Return p
+    End Function
+
+    Private Function FindReductionTerms(ByVal bits As UInt32) As UInt32
+        Dim power As Global.j.j.j.i.jiiji = Global.j.j.j.i.jiiji.jjii(bits)
+        Dim candidate As Global.j.j.j.i.jiiji = power + CType(1UI, Global.j.j.j.i.jiiji)
+        While candidate < CType(2UI, Global.j.j.j.i.jiiji) * power
+            If IsIrreducible(candidate) Then
+                Dim divisor As Global.j.j.j.i.jiiji
+                Dim remaining As Global.j.j.j.i.jiiji = power - CType(1UI, Global.j.j.j.i.jiiji)
+                divisor = CType(2UI, Global.j.j.j.i.jiiji)
+                Do
+                    If divisor <> power - CType(1UI, Global.j.j.j.i.jiiji) AndAlso remaining Mod divisor = CType(0UI, Global.j.j.j.i.jiiji) Then
+                        If PolynomialPowerMod(CType(2UI, Global.j.j.j.i.jiiji), (power - CType(1UI, Global.j.j.j.i.jiiji)) / divisor, candidate) = CType(1UI, Global.j.j.j.i.jiiji) Then
+                            Exit Do
+                        End If
+                        Do
+                            remaining /= divisor
+                        Loop While remaining Mod divisor = CType(0UI, Global.j.j.j.i.jiiji)
+                    End If
+                    If divisor >= remaining Then
+                        Return CUInt(candidate - power)
+                    End If
+                    If divisor = CType(2UI, Global.j.j.j.i.jiiji) Then
+                        divisor = CType(3UI, Global.j.j.j.i.jiiji)
+                    Else
+                        divisor += CType(2UI, Global.j.j.j.i.jiiji)
+                    End If
+                    If divisor * divisor > remaining Then
+                        divisor = remaining
+                    End If
+                Loop
+            End If
+            candidate += CType(2UI, Global.j.j.j.i.jiiji)
+        End While
+        Return 0UI
+    End Function
+#End Region
+#End Region
+#Region " Interface ICloneable (Public Methods)"
+    ''' <summary>
+    ''' Creates a copy of the current <see cref="CurveParameterSearch"/> object.
+    ''' </summary>
+    ''' <returns>Returns a <see cref="CurveParameterSearch"/>.</returns>
+    Public Function Clone() As Object Implements System.ICloneable.Clone
+        Return New CurveParameterSearch(Me)
+    End Function
+#End Region
+#Region " Parameter Search"
+    Public Function FindParameters(ByVal l As UInt32, ByVal FG As Global.j.i.i.j.j.CurveParameters) As Boolean
+        Dim e As UInt32 = 1UI
+        If orderTable Is Nothing OrElse (l < 3UI OrElse Not CurveParameterSearch.IsPrime(l) OrElse bitLength Mod l = 0UI) Then Return False
+
+        Do
+            If Not CurveParameterSearch.IsIrreducible(CType(1UI, Global.j.j.j.i.jiiji) + Global.j.j.j.i.jiiji.jjii(e) + Global.j.j.j.i.jiiji.jjii(l)) Then
+                e += 1UI
+                If e <= l \ 2UI Then Continue Do
+                Return False
+            End If
+            Exit Do
+        Loop
+
+        Dim n As Global.j.j.j.i.jiiji = CType(1000UI, Global.j.j.j.i.jiiji)
+        Dim o As Boolean = False
+        Dim t As UInt32 = minimumOrder
+        While t <= maximumOrder
+            Dim g As UInt32 = bitLength * l
+
+            Dim r As UInt32 = orderTable(CInt(t - minimumOrder))
+            If r <> 0UI Then
+                Dim f As Global.j.j.j.i.jiiji = Global.j.j.j.i.jiiji.jjii(bitLength)
+                Dim h As Global.j.j.j.i.jiiji = Global.j.j.j.i.jiiji.jjii(g) + CType(1UI, Global.j.j.j.i.jiiji) - Global.j.i.i.j.i.EllipticCurve.LucasSequence(f - CType(t - 1UI, Global.j.j.j.i.jiiji), f, l)
+                h /= CType(t, Global.j.j.j.i.jiiji)
+                Dim u As Global.j.j.j.i.jiiji = CType(1UI, Global.j.j.j.i.jiiji)
+                Dim v As Global.j.j.j.i.jiiji = smallPrimeProduct
+                Do
+                    v = Global.j.j.j.i.jiiji.jiji(h, v)
+                    If v = CType(1UI, Global.j.j.j.i.jiiji) Then
+                        If Not Global.j.j.i.j.i.jijijj.jiiii(h) OrElse Global.j.i.i.j.i.EllipticCurve.CheckOrder(10UI, Global.j.j.j.i.jiiji.jjii(g), h) = 0 Then
+                            Exit Do
+                        End If
+                        FG.FieldBits = bitLength
+                        FG.Degree = l
+                        FG.Exponent = e
+                        FG.ReductionTerms = reductionTerms
+                        FG.OrderIndex = r
+                        FG.OrderStep = (t - minimumOrder) \ 2UI
+                        FG.Cofactor = CUInt(u)
+                        o = True
+                        n = h
+                        If FG.Cofactor <> 1UI Then Exit Do
+                        Return True
+                    End If
+                    u *= v
+                    If u > CType(65535UI, Global.j.j.j.i.jiiji) Then Exit Do
+                    h /= v
+                Loop Until h <= n
+            End If
+            t += 1UI
+        End While
+        Return o
+    End Function
+#End Region
+
+End Class
+
+''' <summary>
+''' Parameters selected for a curve.
+''' </summary>
+Friend Class CurveParameters : Implements System.ICloneable
+    Public FieldBits As UInt32
+    Public Degree As UInt32
+    Public Exponent As UInt32
+    Public ReductionTerms As UInt32
+    Public OrderIndex As UInt32
+    Public OrderStep As UInt32
+    Public Cofactor As UInt32
+#Region " Constructors"
+    ''' <summary>
+    ''' Copy Constructor
+    ''' </summary>
+    ''' <param name="o">Instance of object to copy</param>
+    Protected Sub New(ByVal o As CurveParameters)
+        FieldBits = o.FieldBits
+        Degree = o.Degree
+        Exponent = o.Exponent
+        ReductionTerms = o.ReductionTerms
+        OrderIndex = o.OrderIndex
+        OrderStep = o.OrderStep
+        Cofactor = o.Cofactor
+    End Sub
+
+    Public Sub New(ByVal m As UInt32, ByVal d As UInt32, ByVal c As UInt32, ByVal s As UInt32, ByVal r As UInt32, ByVal k As UInt32, ByVal P As UInt32)
+        FieldBits = m
+        Degree = d
+        Exponent = c
+        ReductionTerms = s
+        OrderIndex = r
+        OrderStep = k
+        Cofactor = P
+    End Sub
+#End Region
+
+#Region " Interface ICloneable (Public Methods)"
+    ''' <summary>
+    ''' Creates a copy of the current <see cref="CurveParameters"/> object.
+    ''' </summary>
+    ''' <returns>Returns a <see cref="CurveParameters"/>.</returns>
+    Public Function Clone() As Object Implements System.ICloneable.Clone
+        Return New CurveParameters(Me)
+    End Function
+#End Region
+End Class
+
+End Namespace

@@ -1,0 +1,219 @@
+Option Strict On
+Imports System.Runtime.InteropServices
+
+Namespace j.i.j.i.i
+''' <summary>
+''' Key pair generation and conversions between word arrays and byte arrays.
+''' </summary>
+Friend NotInheritable Class KeyUtilities
+
+    Public Shared Sub GenerateKeyPair(ByVal e As KeyUtilities.KeyStrength, <Out()> ByRef i As Global.j.j.i.i.i.jiijji, <Out()> ByRef n As Global.j.j.i.i.i.jiijji)
+        Dim f As New Global.j.i.j.i.j.CurveSigner(CInt(e))
+        i = New Global.j.j.i.i.i.jiijji : i.jijj(e) : i.jiji(f.RandomScalar())
+        n = New Global.j.j.i.i.i.jiijji : n.jijj(e) : n.jiji(f.ComputePublicKey(i.jjii()))
+    End Sub
+
+    ''' <summary>
+    ''' Converts an array of words to its byte representation, least significant byte first.
+    ''' </summary>
+    ''' <param name="e">The array to convert.</param>
+    ''' <param name="i">The bit length.</param>
+    ''' <param name="n">Returns the byte array.</param>
+    Public Shared Sub WordsToBytes(ByVal e() As UInt32, ByVal i As UInt32, <Out()> ByRef n() As Byte)
+        Dim f As Int32 = (CInt(i) + 7) >> 3
+        n = New Byte(f - 1) {}
+        Dim p As Int32 = 0
+        Dim q As Int32 = 0
+
+        Dim z As UInt32
+        If (f > 3) Then
+            While p < (f - 3)
+                z = If(q < e.Length, e(q), 0UI)
+                n(p + 3) = CByte(z >> 24)
+                n(p + 2) = CByte((z >> 16) And &HFFUI)
+                n(p + 1) = CByte((z >> 8) And &HFFUI)
+                n(p) = CByte(z And &HFFUI)
+                p += 4
+                q += 1
+            End While
+        End If
+        z = If(q < e.Length, e(q), 0UI)
+        If p < f Then n(p) = CByte(z And &HFFUI)
+        p += 1
+        If p < f Then n(p) = CByte((z >> 8) And &HFFUI)
+        p += 1
+        If p < f Then n(p) = CByte((z >> 16) And &HFFUI)
+    End Sub
+
+    ''' <summary>
+    ''' Converts a section of a byte array to an array of words, least significant byte first.
+    ''' </summary>
+    ''' <param name="e">The array to convert.</param>
+    ''' <param name="i">The position to start in <paramref name="e"/>.</param>
+    ''' <param name="n">The length of the section to convert.</param>
+    ''' <param name="o">Returns the array containing the converted section.</param>
+    Public Shared Sub BytesToWords(ByVal e() As Byte, ByVal i As Int32, ByVal n As Int32, <Out()> ByRef o() As UInt32)
+        Dim p As Int32 = (n + 4 - 1) \ 4
+        o = New UInt32(p - 1) {}
+        Dim q As Int32 = 0
+        Dim r As Int32 = i
+        While q < p - 1
+            o(q) = (CUInt(e(r + 3)) << 24) Or (CUInt(e(r + 2)) << 16) Or (CUInt(e(r + 1)) << 8) Or e(r)
+            q += 1
+            r += 4
+        End While
+        o(p - 1) = 0UI
+        Dim s As Int32 = (i + n)
+        If r < s Then o(p - 1) = e(r)
+        r += 1
+        If r < s Then o(p - 1) = o(p - 1) Or (CUInt(e(r)) << 8)
+        r += 1
+        If r < s Then o(p - 1) = o(p - 1) Or (CUInt(e(r)) << 16)
+        r += 1
+        If r < s Then o(p - 1) = o(p - 1) Or (CUInt(e(r)) << 24)
+    End Sub
+
+    Friend Enum KeyStrength As Integer
+        Level0 = 0
+        Level1 = 1
+        Level2 = 2
+        Level3 = 3
+        Level4 = 4
+        Level5 = 5
+        Level6 = 6
+        Level7 = 7
+        Level8 = 8
+        Level9 = 9
+        Level10 = 10
+        Level11 = 11
+    End Enum
+
+End Class
+End Namespace
+
+Namespace j.i.j.i.j
+''' <summary>
+''' Key agreement and signatures on an elliptic curve.
+''' </summary>
+Friend Class CurveSigner
+    Inherits Global.j.i.i.j.i.EllipticCurve
+
+    Private Shared orderBits As UInt32
+    Private Shared randomSource As System.Security.Cryptography.RandomNumberGenerator
+    Private Shared parameterTable() As Global.j.i.i.j.j.CurveParameters
+    Public Sub New(ByVal dfg As Global.j.i.j.j.j.jiijii)
+        MyBase.New(dfg)
+        CurveSigner.orderBits = GroupOrder.jijj()
+    End Sub
+
+
+    Shared Sub New()
+        CurveSigner.randomSource = System.Security.Cryptography.RandomNumberGenerator.Create()
+        Dim hl As Global.j.i.i.j.j.CurveParameters() = New Global.j.i.i.j.j.CurveParameters(9) {}
+        '      m, d, c, s, r, k
+        hl(0) = New Global.j.i.i.j.j.CurveParameters(9UI, 7UI, 1UI, 17UI, 43UI, 48UI, 1UI)
+        hl(1) = New Global.j.i.i.j.j.CurveParameters(12UI, 7UI, 1UI, 83UI, 2049UI, 10UI, 1UI)
+        hl(2) = New Global.j.i.i.j.j.CurveParameters(13UI, 7UI, 1UI, 27UI, 124UI, 52UI, 1UI)
+        hl(3) = New Global.j.i.i.j.j.CurveParameters(15UI, 7UI, 1UI, 3UI, 977UI, 110UI, 1UI)
+        hl(4) = New Global.j.i.i.j.j.CurveParameters(16UI, 7UI, 1UI, 45UI, 2902UI, 6UI, 1UI)
+        hl(5) = New Global.j.i.i.j.j.CurveParameters(10UI, 11UI, 2UI, 9UI, 139UI, 34UI, 1UI)
+        hl(6) = New Global.j.i.i.j.j.CurveParameters(12UI, 11UI, 2UI, 83UI, 2083UI, 66UI, 1UI)
+        hl(7) = New Global.j.i.i.j.j.CurveParameters(13UI, 11UI, 2UI, 27UI, 773UI, 48UI, 1UI)
+        hl(8) = New Global.j.i.i.j.j.CurveParameters(14UI, 11UI, 2UI, 43UI, 146UI, 40UI, 1UI)
+        hl(9) = New Global.j.i.i.j.j.CurveParameters(10UI, 17UI, 3UI, 9UI, 48UI, 28UI, 1UI)
+        CurveSigner.parameterTable = hl
+    End Sub
+
+    ''' <summary>
+    ''' Random number below <paramref name="MaxValue"/>.
+    ''' </summary>
+    Public Function NextRandom(ByVal MaxValue As UInt32) As UInt32
+        Dim rint As UInt32
+        Dim buffer(3) As Byte
+        SyncLock randomSource
+            randomSource.GetBytes(buffer)
+        End SyncLock
+        If MaxValue <> 0UI Then rint = BitConverter.ToUInt32(buffer, 0) Mod MaxValue
+        Return rint
+    End Function
+
+    ''' <summary>
+    ''' Random scalar between 2 and the group order minus 2.
+    ''' </summary>
+    Public Function RandomScalar() As Global.j.j.j.i.jiiji
+
+        Dim scalar As Global.j.j.j.i.jiiji = CType(0UI, Global.j.j.j.i.jiiji)
+        While scalar < GroupOrder
+            scalar = (scalar << 15) + CType(Me.NextRandom(32768UI), Global.j.j.j.i.jiiji)
+        End While
+        scalar = CType(2UI, Global.j.j.j.i.jiiji) + scalar Mod (GroupOrder - CType(3UI, Global.j.j.j.i.jiiji))
+        Return scalar
+    End Function
+
+    Public Function ComputePublicKey(ByVal a As Global.j.j.j.i.jiiji) As Global.j.j.j.i.jiiji
+        Dim exp As Global.j.j.j.i.jiiji = a
+
+        Return Global.j.i.i.j.i.EllipticCurve.CompressPoint(exp * Me.BasePoint)
+    End Function
+
+    Public Function CreateSharedSecret(ByVal m As Global.j.j.j.i.jiiji, ByVal y As Global.j.j.j.i.jiiji) As Global.j.j.j.i.jiiji
+        Dim r As Global.j.j.j.i.jiiji = Me.RandomScalar()
+        y = Global.j.i.i.j.i.EllipticCurve.CompressPoint(r * BasePoint)
+        Return Global.j.i.i.j.i.EllipticCurve.GetX(r * MyBase.DecompressPoint(m))
+    End Function
+
+    Public Function ComputeSharedSecret(ByVal a As Global.j.j.j.i.jiiji, ByVal m As Global.j.j.j.i.jiiji) As Global.j.j.j.i.jiiji
+        Dim j As Global.j.j.i.j.i.jijiji = a * MyBase.DecompressPoint(m)
+        Return Global.j.i.i.j.i.EllipticCurve.GetX(j)
+    End Function
+
+    Public Function SignSchnorr(ByVal a As Global.j.j.j.i.jiiji, ByVal m As Global.j.j.j.i.jiiji, ByVal hashFn As HashFunction, ByVal l As UInt32) As Global.j.j.i.i.j.jijiij
+        Dim e As New Global.j.j.i.i.j.jijiij
+        Dim b As Global.j.j.j.i.jiiji
+        Do
+            b = Me.RandomScalar()
+            Dim h As Global.j.j.j.i.jiiji = Global.j.i.i.j.i.EllipticCurve.GetX(b * BasePoint)
+            e.jiijijij = If(hashFn IsNot Nothing, hashFn(h + a, GroupOrder) Mod (Global.j.j.j.i.jiiji.jjii(l) - CType(1UI, Global.j.j.j.i.jiiji)), (h + a) Mod GroupOrder)
+
+        Loop While e.jiijijij = CType(0UI, Global.j.j.j.i.jiiji)
+
+        e.jiijijji = (b + m * e.jiijijij) Mod GroupOrder
+
+        Return e
+    End Function
+
+    Public Function VerifySchnorr(ByVal a As Global.j.j.j.i.jiiji, ByVal h As Global.j.j.i.i.j.jijiij, ByVal m As Global.j.j.j.i.jiiji, ByVal hashFn As HashFunction, ByVal l As UInt32) As Boolean
+        Dim u As Global.j.j.j.i.jiiji = Global.j.i.i.j.i.EllipticCurve.GetX(h.jiijijji * BasePoint - h.jiijijij * MyBase.DecompressPoint(m))
+
+        Dim v As Global.j.j.j.i.jiiji
+        v = If(hashFn IsNot Nothing, hashFn(a + u, GroupOrder) Mod (Global.j.j.j.i.jiiji.jjii(l) - CType(1UI, Global.j.j.j.i.jiiji)), (a + u) Mod GroupOrder)
+        If Not (v = h.jiijijij) Then Return False
+        Return True
+    End Function
+
+    Public Function SignDsa(ByVal a As Global.j.j.j.i.jiiji, ByVal l As Global.j.j.j.i.jiiji, ByVal hashFn As HashFunction) As Global.j.j.i.i.j.jijiij
+        Dim e As New Global.j.j.i.i.j.jijiij
+        Dim y As Global.j.j.j.i.jiiji
+        Do
+            y = Me.RandomScalar()
+            Dim h As Global.j.j.j.i.jiiji = Global.j.i.i.j.i.EllipticCurve.GetX(y * BasePoint)
+            e.jiijijij = h Mod GroupOrder
+        Loop While e.jiijijij = CType(0UI, Global.j.j.j.i.jiiji)
+        e.jiijijji = Global.j.j.j.i.jiiji.jijj(y, GroupOrder) * (hashFn(a, GroupOrder) + l * e.jiijijij) Mod GroupOrder
+        Return e
+    End Function
+
+    Public Function VerifyDsa(ByVal a As Global.j.j.j.i.jiiji, ByVal h As Global.j.j.i.i.j.jijiij, ByVal m As Global.j.j.j.i.jiiji, ByVal hashFn As HashFunction) As Boolean
+        Dim n As Global.j.j.j.i.jiiji = Global.j.j.j.i.jiiji.jijj(h.jiijijji, GroupOrder)
+        Dim s As Global.j.j.j.i.jiiji = hashFn(a, GroupOrder) * n Mod GroupOrder
+
+        Dim t As Global.j.j.j.i.jiiji = h.jiijijij * n Mod GroupOrder
+        Dim c As Global.j.j.j.i.jiiji = Global.j.i.i.j.i.EllipticCurve.GetX(s * BasePoint + t * MyBase.DecompressPoint(m)) Mod GroupOrder
+        If Not (c = h.jiijijij) Then Return False
+        Return True
+    End Function
+
+    Public Delegate Function HashFunction(ByVal value As Global.j.j.j.i.jiiji, ByVal modulus As Global.j.j.j.i.jiiji) As Global.j.j.j.i.jiiji
+End Class
+
+End Namespace
