@@ -116,6 +116,7 @@ Namespace BitTools
             End While
 
             bitPosition += bits
+            bytePosition = bitPosition >> 3
 
             Return bits
         End Function
@@ -192,6 +193,7 @@ Namespace BitTools
             End While
 
             bitPosition += bits
+            bytePosition = bitPosition >> 3
 
             Return bits
         End Function

@@ -1074,7 +1074,7 @@ Namespace j.j.j.i
                     bitIndex += 1UI
 
                     ' Exits before the last squaring, which no later bit would use.
-                    If bitIndex = exponentBits Then
+                    If bitIndex >= exponentBits Then
                         Exit Do
                     End If
 

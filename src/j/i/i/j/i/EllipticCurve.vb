@@ -10,7 +10,7 @@ Friend Class EllipticCurve
 
 #Region " Member Variables"
     Public BasePoint As Global.j.j.i.j.i.jijiji
-    Public GroupOrder As Global.j.j.j.i.jiiji
+    Public GroupOrder As Global.j.j.j.i.BigInteger
     Private curveCoefficient As Global.j.i.j.j.i.jiiijj = New Global.j.i.j.j.i.jiiijj()
 #End Region
 
@@ -20,35 +20,35 @@ Friend Class EllipticCurve
         If source.BasePoint IsNot Nothing Then
             BasePoint = DirectCast(source.BasePoint.Clone(), Global.j.j.i.j.i.jijiji)
         End If
-        GroupOrder = DirectCast(source.GroupOrder.Clone(), Global.j.j.j.i.jiiji)
+        GroupOrder = DirectCast(source.GroupOrder.Clone(), Global.j.j.j.i.BigInteger)
         curveCoefficient = DirectCast(source.curveCoefficient.Clone(), Global.j.i.j.j.i.jiiijj)
     End Sub
 
-    Public Sub New(ByVal parameters As Global.j.i.j.j.j.jiijii)
+    Public Sub New(ByVal parameters As Global.j.i.i.j.j.CurveParameters)
         MyBase.New(parameters)
         curveCoefficient.jjiiijj = Me
         curveCoefficient.jjiijii(0) = 1UI
-        curveCoefficient.jjiijii(1) = parameters.jiijijj
-        Dim halfPower As UInteger = 1UI << CInt((parameters.jiiijjj + 1UI) \ 2UI)
+        curveCoefficient.jjiijii(1) = parameters.OrderIndex
+        Dim halfPower As UInteger = 1UI << CInt((parameters.FieldBits + 1UI) \ 2UI)
         Dim lowerBound As UInteger = jijiijji - 2UI * halfPower
-        Dim candidateOrder As UInteger = lowerBound + 2UI * parameters.jiijjii
-        Dim divisor As Global.j.j.j.i.jiiji = CType(candidateOrder * parameters.jiijjij, Global.j.j.j.i.jiiji)
-        GroupOrder = parameters.jjiijji
-        If GroupOrder = CType(0UI, Global.j.j.j.i.jiiji) Then
-            Dim fieldSize As Global.j.j.j.i.jiiji = Global.j.j.j.i.jiiji.jjii(jijiijij)
-            GroupOrder = Global.j.j.j.i.jiiji.jjii(jijjjij) + CType(1UI, Global.j.j.j.i.jiiji) - LucasSequence(fieldSize - CType(candidateOrder - 1UI, Global.j.j.j.i.jiiji), fieldSize, jijjjji)
+        Dim candidateOrder As UInteger = lowerBound + 2UI * parameters.OrderStep
+        Dim divisor As Global.j.j.j.i.BigInteger = CType(candidateOrder * parameters.Cofactor, Global.j.j.j.i.BigInteger)
+        GroupOrder = parameters.GroupOrder
+        If GroupOrder = CType(0UI, Global.j.j.j.i.BigInteger) Then
+            Dim fieldSize As Global.j.j.j.i.BigInteger = Global.j.j.j.i.BigInteger.FromBit(jijiijij)
+            GroupOrder = Global.j.j.j.i.BigInteger.FromBit(jijjjij) + CType(1UI, Global.j.j.j.i.BigInteger) - LucasSequence(fieldSize - CType(candidateOrder - 1UI, Global.j.j.j.i.BigInteger), fieldSize, jijjjji)
             GroupOrder /= divisor
-            parameters.jjiijji = GroupOrder
+            parameters.GroupOrder = GroupOrder
         End If
-        If parameters.jjiijjj = CType(0UI, Global.j.j.j.i.jiiji) Then
+        If parameters.BasePoint = CType(0UI, Global.j.j.j.i.BigInteger) Then
             jjiiiii = 0UI
             Do
                 BasePoint = divisor * Me.RandomPoint()
             Loop While BasePoint.jiijjiii.jjiijii(0) + BasePoint.jiijjiij.jjiijii(0) = 0UI
-            parameters.jjiijjj = CompressPoint(BasePoint)
+            parameters.BasePoint = CompressPoint(BasePoint)
             Return
         End If
-        BasePoint = Me.DecompressPoint(parameters.jjiijjj)
+        BasePoint = Me.DecompressPoint(parameters.BasePoint)
     End Sub
 #End Region
 
@@ -61,23 +61,23 @@ Friend Class EllipticCurve
         Return point
     End Function
 
-    Public Shared Function CompressPoint(ByVal point As Global.j.j.i.j.i.jijiji) As Global.j.j.j.i.jiiji
-        Dim result As Global.j.j.j.i.jiiji = CType(0UI, Global.j.j.j.i.jiiji)
+    Public Shared Function CompressPoint(ByVal point As Global.j.j.i.j.i.jijiji) As Global.j.j.j.i.BigInteger
+        Dim result As Global.j.j.j.i.BigInteger = CType(0UI, Global.j.j.j.i.BigInteger)
         If point.jiijjiii.jjiijii(0) <> 0UI Then
             result = GetX(point)
-            result = result * CType(2UI, Global.j.j.j.i.jiiji) + CType(LowBit(point.jiijjiij / point.jiijjiii), Global.j.j.j.i.jiiji)
+            result = result * CType(2UI, Global.j.j.j.i.BigInteger) + CType(LowBit(point.jiijjiij / point.jiijjiii), Global.j.j.j.i.BigInteger)
         ElseIf point.jiijjiij.jjiijii(0) <> 0UI Then
-            result = CType(1UI, Global.j.j.j.i.jiiji)
+            result = CType(1UI, Global.j.j.j.i.BigInteger)
         Else
-            result = CType(0UI, Global.j.j.j.i.jiiji)
+            result = CType(0UI, Global.j.j.j.i.BigInteger)
         End If
         Return result
     End Function
 
-    Public Function DecompressPoint(ByVal compressed As Global.j.j.j.i.jiiji) As Global.j.j.i.j.i.jijiji
-        Dim value As Global.j.j.j.i.jiiji = compressed
+    Public Function DecompressPoint(ByVal compressed As Global.j.j.j.i.BigInteger) As Global.j.j.i.j.i.jijiji
+        Dim value As Global.j.j.j.i.BigInteger = compressed
         Dim point As Global.j.j.i.j.i.jijiji
-        Dim parity As UInteger = CUInt(value And CType(1UI, Global.j.j.j.i.jiiji))
+        Dim parity As UInteger = CUInt(value And CType(1UI, Global.j.j.j.i.BigInteger))
         point = New Global.j.j.i.j.i.jijiji(Me)
         value >>= 1
         Me.jiji(value, point.jiijjiii.jjiijii)
@@ -89,7 +89,7 @@ Friend Class EllipticCurve
         Return point
     End Function
 
-    Public Shared Function GetX(ByVal point As Global.j.j.i.j.i.jijiji) As Global.j.j.j.i.jiiji
+    Public Shared Function GetX(ByVal point As Global.j.j.i.j.i.jijiji) As Global.j.j.j.i.BigInteger
         Dim curve As EllipticCurve = point.jiijijjj
         Return curve.jiiij(point.jiijjiii.jjiijii)
     End Function
@@ -151,21 +151,21 @@ Friend Class EllipticCurve
         Return Me.AddPoints(first, negated)
     End Function
 
-    Public Shared Function MultiplyPoint(ByVal point As Global.j.j.i.j.i.jijiji, ByVal scalar As Global.j.j.j.i.jiiji) As Global.j.j.i.j.i.jijiji
+    Public Shared Function MultiplyPoint(ByVal point As Global.j.j.i.j.i.jijiji, ByVal scalar As Global.j.j.j.i.BigInteger) As Global.j.j.i.j.i.jijiji
         Dim result As New Global.j.j.i.j.i.jijiji(point.jiijijjj)
-        Dim tripled As Global.j.j.j.i.jiiji = scalar * CType(3UI, Global.j.j.j.i.jiiji)
+        Dim tripled As Global.j.j.j.i.BigInteger = scalar * CType(3UI, Global.j.j.j.i.BigInteger)
         result.jiijjiii.jjiijii(0) = 0UI
         result.jiijjiij.jjiijii(0) = 0UI
-        If tripled.jijj() = 0UI Then
+        If tripled.BitLength() = 0UI Then
             Return result
         End If
         Dim lastBit, bitIndex As UInteger
         Dim addend As Global.j.j.i.j.i.jijiji = DirectCast(point.Clone(), Global.j.j.i.j.i.jijiji)
-        lastBit = tripled.jijj() - 1UI
+        lastBit = tripled.BitLength() - 1UI
         bitIndex = 1UI
         Do
-            Dim tripledBit As Integer = tripled.jijj(bitIndex)
-            Dim scalarBit As Integer = scalar.jijj(bitIndex)
+            Dim tripledBit As Integer = tripled.TestBit(bitIndex)
+            Dim scalarBit As Integer = scalar.TestBit(bitIndex)
             If tripledBit = 1 AndAlso scalarBit = 0 Then
                 result += addend
             End If
@@ -213,12 +213,12 @@ Friend Class EllipticCurve
     ''' <summary>
     ''' Returns 0 if <paramref name="value"/> raised to a power below <paramref name="limit"/> gives 1 modulo <paramref name="modulus"/>, 1 otherwise.
     ''' </summary>
-    Public Shared Function CheckOrder(ByVal limit As UInteger, ByVal value As Global.j.j.j.i.jiiji, ByVal modulus As Global.j.j.j.i.jiiji) As Integer
-        Dim power As Global.j.j.j.i.jiiji = CType(1UI, Global.j.j.j.i.jiiji)
+    Public Shared Function CheckOrder(ByVal limit As UInteger, ByVal value As Global.j.j.j.i.BigInteger, ByVal modulus As Global.j.j.j.i.BigInteger) As Integer
+        Dim power As Global.j.j.j.i.BigInteger = CType(1UI, Global.j.j.j.i.BigInteger)
         Dim exponent As UInteger = 1UI
         While exponent < limit
             power = power * value Mod modulus
-            If power = CType(1UI, Global.j.j.j.i.jiiji) Then
+            If power = CType(1UI, Global.j.j.j.i.BigInteger) Then
                 Return 0
             End If
             exponent += 1UI
@@ -226,11 +226,11 @@ Friend Class EllipticCurve
         Return 1
     End Function
 
-    Public Shared Function LucasSequence(ByVal p As Global.j.j.j.i.jiiji, ByVal q As Global.j.j.j.i.jiiji, ByVal count As UInteger) As Global.j.j.j.i.jiiji
-        Dim previous As Global.j.j.j.i.jiiji = CType(2UI, Global.j.j.j.i.jiiji)
-        Dim current As Global.j.j.j.i.jiiji = DirectCast(p.Clone(), Global.j.j.j.i.jiiji)
+    Public Shared Function LucasSequence(ByVal p As Global.j.j.j.i.BigInteger, ByVal q As Global.j.j.j.i.BigInteger, ByVal count As UInteger) As Global.j.j.j.i.BigInteger
+        Dim previous As Global.j.j.j.i.BigInteger = CType(2UI, Global.j.j.j.i.BigInteger)
+        Dim current As Global.j.j.j.i.BigInteger = DirectCast(p.Clone(), Global.j.j.j.i.BigInteger)
         While count > 1UI
-            Dim nextTerm As Global.j.j.j.i.jiiji = p * current - q * previous
+            Dim nextTerm As Global.j.j.j.i.BigInteger = p * current - q * previous
             previous = current
             current = nextTerm
             count -= 1UI

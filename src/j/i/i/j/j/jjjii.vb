@@ -16,7 +16,7 @@ Friend Class CurveParameterSearch : Implements System.ICloneable
     ''' <summary>
     ''' Product of the small primes.
     ''' </summary>
-    Private smallPrimeProduct As Global.j.j.j.i.jiiji
+    Private smallPrimeProduct As Global.j.j.j.i.BigInteger
 #End Region
 #Region " Constructor"
     Protected Sub New(ByVal source As CurveParameterSearch)
@@ -25,7 +25,7 @@ Friend Class CurveParameterSearch : Implements System.ICloneable
         minimumOrder = source.minimumOrder
         maximumOrder = source.maximumOrder
         orderTable = DirectCast(source.orderTable.Clone(), UInt32())
-        smallPrimeProduct = DirectCast(source.smallPrimeProduct.Clone(), Global.j.j.j.i.jiiji)
+        smallPrimeProduct = DirectCast(source.smallPrimeProduct.Clone(), Global.j.j.j.i.BigInteger)
     End Sub
 
     Public Sub New(ByVal bits As UInt32)
@@ -65,10 +65,10 @@ Friend Class CurveParameterSearch : Implements System.ICloneable
         End While
 
         Dim primes As New Global.j.j.i.j.i.jijijj(1000UI)
-        smallPrimeProduct = CType(1UI, Global.j.j.j.i.jiiji)
+        smallPrimeProduct = CType(1UI, Global.j.j.j.i.BigInteger)
         Dim k As UInt32 = 0UI
         While k < primes.jiijjiji
-            smallPrimeProduct *= CType(primes.jiijjijj(CInt(k)), Global.j.j.j.i.jiiji)
+            smallPrimeProduct *= CType(primes.jiijjijj(CInt(k)), Global.j.j.j.i.BigInteger)
             k += 1UI
         End While
     End Sub
@@ -92,11 +92,11 @@ Friend Class CurveParameterSearch : Implements System.ICloneable
     ''' Polynomial division with remainder.
     ''' </summary>
     ''' <returns>The remainder of the division.</returns>
-    Private Shared Function PolynomialMod(ByVal dividend As Global.j.j.j.i.jiiji, ByVal divisor As Global.j.j.j.i.jiiji) As Global.j.j.j.i.jiiji
-        Dim n As UInt32 = divisor.jijj() - 1UI
-        Dim f As Global.j.j.j.i.jiiji = dividend
+    Private Shared Function PolynomialMod(ByVal dividend As Global.j.j.j.i.BigInteger, ByVal divisor As Global.j.j.j.i.BigInteger) As Global.j.j.j.i.BigInteger
+        Dim n As UInt32 = divisor.BitLength() - 1UI
+        Dim f As Global.j.j.j.i.BigInteger = dividend
         Do
-            Dim length As UInt32 = f.jijj()
+            Dim length As UInt32 = f.BitLength()
             If length <= n Then Exit Do
             f = f Xor (divisor << (CInt(length - n) - 1))
         Loop
@@ -106,12 +106,12 @@ Friend Class CurveParameterSearch : Implements System.ICloneable
     ''' <summary>
     ''' Multiplies polynomial <paramref name="p"/> by polynomial <paramref name="n"/> over GF(2).
     ''' </summary>
-    Private Shared Function PolynomialMultiply(ByVal p As Global.j.j.j.i.jiiji, ByVal n As Global.j.j.j.i.jiiji) As Global.j.j.j.i.jiiji
-        Dim f As Global.j.j.j.i.jiiji = CType(0UI, Global.j.j.j.i.jiiji)
-        Dim o As UInt32 = n.jijj()
+    Private Shared Function PolynomialMultiply(ByVal p As Global.j.j.j.i.BigInteger, ByVal n As Global.j.j.j.i.BigInteger) As Global.j.j.j.i.BigInteger
+        Dim f As Global.j.j.j.i.BigInteger = CType(0UI, Global.j.j.j.i.BigInteger)
+        Dim o As UInt32 = n.BitLength()
         Dim t As UInt32 = 0UI
         While t < o
-            If n.jijj(t) <> 0 Then f = f Xor (p << CInt(t))
+            If n.TestBit(t) <> 0 Then f = f Xor (p << CInt(t))
             t += 1UI
         End While
         Return f
@@ -120,11 +120,11 @@ Friend Class CurveParameterSearch : Implements System.ICloneable
     ''' <summary>
     ''' Computes the greatest common divisor of the polynomials <paramref name="f"/> and <paramref name="g"/>.
     ''' </summary>
-    Private Shared Function PolynomialGcd(ByVal f As Global.j.j.j.i.jiiji, ByVal g As Global.j.j.j.i.jiiji) As Global.j.j.j.i.jiiji
-        Dim x As Global.j.j.j.i.jiiji = f
-        Dim y As Global.j.j.j.i.jiiji = g
-        Do While y <> CType(0UI, Global.j.j.j.i.jiiji)
-            Dim z As Global.j.j.j.i.jiiji = CurveParameterSearch.PolynomialMod(x, y)
+    Private Shared Function PolynomialGcd(ByVal f As Global.j.j.j.i.BigInteger, ByVal g As Global.j.j.j.i.BigInteger) As Global.j.j.j.i.BigInteger
+        Dim x As Global.j.j.j.i.BigInteger = f
+        Dim y As Global.j.j.j.i.BigInteger = g
+        Do While y <> CType(0UI, Global.j.j.j.i.BigInteger)
+            Dim z As Global.j.j.j.i.BigInteger = CurveParameterSearch.PolynomialMod(x, y)
             x = y
             y = z
         Loop
@@ -135,14 +135,14 @@ Friend Class CurveParameterSearch : Implements System.ICloneable
     ''' <summary>
     ''' Determines whether a polynomial <paramref name="f"/> is irreducible over GF(2).
     ''' </summary>
-    Private Shared Function IsIrreducible(ByVal f As Global.j.j.j.i.jiiji) As Boolean
-        Dim n As UInt32 = f.jijj() - 1UI
-        Dim k As Global.j.j.j.i.jiiji = CType(2UI, Global.j.j.j.i.jiiji)
+    Private Shared Function IsIrreducible(ByVal f As Global.j.j.j.i.BigInteger) As Boolean
+        Dim n As UInt32 = f.BitLength() - 1UI
+        Dim k As Global.j.j.j.i.BigInteger = CType(2UI, Global.j.j.j.i.BigInteger)
         Dim i As UInt32 = 1UI
         While i < n
             k = CurveParameterSearch.PolynomialMod(CurveParameterSearch.PolynomialMultiply(k, k), f)
-            Dim g As Global.j.j.j.i.jiiji = CurveParameterSearch.PolynomialGcd(k Xor CType(2UI, Global.j.j.j.i.jiiji), f)
-            If g <> CType(1UI, Global.j.j.j.i.jiiji) Then Return False
+            Dim g As Global.j.j.j.i.BigInteger = CurveParameterSearch.PolynomialGcd(k Xor CType(2UI, Global.j.j.j.i.BigInteger), f)
+            If g <> CType(1UI, Global.j.j.j.i.BigInteger) Then Return False
             i += 1UI
         End While
         Return True
@@ -154,11 +154,11 @@ Friend Class CurveParameterSearch : Implements System.ICloneable
     ''' <param name="a">Base polynomial</param>
     ''' <param name="n">Exponent</param>
     ''' <param name="m">The modulus to reduce to</param>
-    Private Shared Function PolynomialPowerMod(ByVal a As Global.j.j.j.i.jiiji, ByVal n As Global.j.j.j.i.jiiji, ByVal m As Global.j.j.j.i.jiiji) As Global.j.j.j.i.jiiji
-        Dim p As Global.j.j.j.i.jiiji = CType(1UI, Global.j.j.j.i.jiiji)
+    Private Shared Function PolynomialPowerMod(ByVal a As Global.j.j.j.i.BigInteger, ByVal n As Global.j.j.j.i.BigInteger, ByVal m As Global.j.j.j.i.BigInteger) As Global.j.j.j.i.BigInteger
+        Dim p As Global.j.j.j.i.BigInteger = CType(1UI, Global.j.j.j.i.BigInteger)
         Dim t As UInt32 = 0UI
-        While t < n.jijj()
-            If n.jijj(t) <> 0 Then p = CurveParameterSearch.PolynomialMod(CurveParameterSearch.PolynomialMultiply(p, a), m)
+        While t < n.BitLength()
+            If n.TestBit(t) <> 0 Then p = CurveParameterSearch.PolynomialMod(CurveParameterSearch.PolynomialMultiply(p, a), m)
             a = CurveParameterSearch.PolynomialMod(CurveParameterSearch.PolynomialMultiply(a, a), m)
             t += 1UI
         End While
@@ -166,36 +166,36 @@ Friend Class CurveParameterSearch : Implements System.ICloneable
     End Function
 
     Private Function FindReductionTerms(ByVal bits As UInt32) As UInt32
-        Dim power As Global.j.j.j.i.jiiji = Global.j.j.j.i.jiiji.jjii(bits)
-        Dim candidate As Global.j.j.j.i.jiiji = power + CType(1UI, Global.j.j.j.i.jiiji)
-        While candidate < CType(2UI, Global.j.j.j.i.jiiji) * power
+        Dim power As Global.j.j.j.i.BigInteger = Global.j.j.j.i.BigInteger.FromBit(bits)
+        Dim candidate As Global.j.j.j.i.BigInteger = power + CType(1UI, Global.j.j.j.i.BigInteger)
+        While candidate < CType(2UI, Global.j.j.j.i.BigInteger) * power
             If IsIrreducible(candidate) Then
-                Dim divisor As Global.j.j.j.i.jiiji
-                Dim remaining As Global.j.j.j.i.jiiji = power - CType(1UI, Global.j.j.j.i.jiiji)
-                divisor = CType(2UI, Global.j.j.j.i.jiiji)
+                Dim divisor As Global.j.j.j.i.BigInteger
+                Dim remaining As Global.j.j.j.i.BigInteger = power - CType(1UI, Global.j.j.j.i.BigInteger)
+                divisor = CType(2UI, Global.j.j.j.i.BigInteger)
                 Do
-                    If divisor <> power - CType(1UI, Global.j.j.j.i.jiiji) AndAlso remaining Mod divisor = CType(0UI, Global.j.j.j.i.jiiji) Then
-                        If PolynomialPowerMod(CType(2UI, Global.j.j.j.i.jiiji), (power - CType(1UI, Global.j.j.j.i.jiiji)) / divisor, candidate) = CType(1UI, Global.j.j.j.i.jiiji) Then
+                    If divisor <> power - CType(1UI, Global.j.j.j.i.BigInteger) AndAlso remaining Mod divisor = CType(0UI, Global.j.j.j.i.BigInteger) Then
+                        If PolynomialPowerMod(CType(2UI, Global.j.j.j.i.BigInteger), (power - CType(1UI, Global.j.j.j.i.BigInteger)) / divisor, candidate) = CType(1UI, Global.j.j.j.i.BigInteger) Then
                             Exit Do
                         End If
                         Do
                             remaining /= divisor
-                        Loop While remaining Mod divisor = CType(0UI, Global.j.j.j.i.jiiji)
+                        Loop While remaining Mod divisor = CType(0UI, Global.j.j.j.i.BigInteger)
                     End If
                     If divisor >= remaining Then
                         Return CUInt(candidate - power)
                     End If
-                    If divisor = CType(2UI, Global.j.j.j.i.jiiji) Then
-                        divisor = CType(3UI, Global.j.j.j.i.jiiji)
+                    If divisor = CType(2UI, Global.j.j.j.i.BigInteger) Then
+                        divisor = CType(3UI, Global.j.j.j.i.BigInteger)
                     Else
-                        divisor += CType(2UI, Global.j.j.j.i.jiiji)
+                        divisor += CType(2UI, Global.j.j.j.i.BigInteger)
                     End If
                     If divisor * divisor > remaining Then
                         divisor = remaining
                     End If
                 Loop
             End If
-            candidate += CType(2UI, Global.j.j.j.i.jiiji)
+            candidate += CType(2UI, Global.j.j.j.i.BigInteger)
         End While
         Return 0UI
     End Function
@@ -216,7 +216,7 @@ Friend Class CurveParameterSearch : Implements System.ICloneable
         If orderTable Is Nothing OrElse (l < 3UI OrElse Not CurveParameterSearch.IsPrime(l) OrElse bitLength Mod l = 0UI) Then Return False
 
         Do
-            If Not CurveParameterSearch.IsIrreducible(CType(1UI, Global.j.j.j.i.jiiji) + Global.j.j.j.i.jiiji.jjii(e) + Global.j.j.j.i.jiiji.jjii(l)) Then
+            If Not CurveParameterSearch.IsIrreducible(CType(1UI, Global.j.j.j.i.BigInteger) + Global.j.j.j.i.BigInteger.FromBit(e) + Global.j.j.j.i.BigInteger.FromBit(l)) Then
                 e += 1UI
                 If e <= l \ 2UI Then Continue Do
                 Return False
@@ -224,7 +224,7 @@ Friend Class CurveParameterSearch : Implements System.ICloneable
             Exit Do
         Loop
 
-        Dim n As Global.j.j.j.i.jiiji = CType(1000UI, Global.j.j.j.i.jiiji)
+        Dim n As Global.j.j.j.i.BigInteger = CType(1000UI, Global.j.j.j.i.BigInteger)
         Dim o As Boolean = False
         Dim t As UInt32 = minimumOrder
         While t <= maximumOrder
@@ -232,15 +232,15 @@ Friend Class CurveParameterSearch : Implements System.ICloneable
 
             Dim r As UInt32 = orderTable(CInt(t - minimumOrder))
             If r <> 0UI Then
-                Dim f As Global.j.j.j.i.jiiji = Global.j.j.j.i.jiiji.jjii(bitLength)
-                Dim h As Global.j.j.j.i.jiiji = Global.j.j.j.i.jiiji.jjii(g) + CType(1UI, Global.j.j.j.i.jiiji) - Global.j.i.i.j.i.EllipticCurve.LucasSequence(f - CType(t - 1UI, Global.j.j.j.i.jiiji), f, l)
-                h /= CType(t, Global.j.j.j.i.jiiji)
-                Dim u As Global.j.j.j.i.jiiji = CType(1UI, Global.j.j.j.i.jiiji)
-                Dim v As Global.j.j.j.i.jiiji = smallPrimeProduct
+                Dim f As Global.j.j.j.i.BigInteger = Global.j.j.j.i.BigInteger.FromBit(bitLength)
+                Dim h As Global.j.j.j.i.BigInteger = Global.j.j.j.i.BigInteger.FromBit(g) + CType(1UI, Global.j.j.j.i.BigInteger) - Global.j.i.i.j.i.EllipticCurve.LucasSequence(f - CType(t - 1UI, Global.j.j.j.i.BigInteger), f, l)
+                h /= CType(t, Global.j.j.j.i.BigInteger)
+                Dim u As Global.j.j.j.i.BigInteger = CType(1UI, Global.j.j.j.i.BigInteger)
+                Dim v As Global.j.j.j.i.BigInteger = smallPrimeProduct
                 Do
-                    v = Global.j.j.j.i.jiiji.jiji(h, v)
-                    If v = CType(1UI, Global.j.j.j.i.jiiji) Then
-                        If Not Global.j.j.i.j.i.jijijj.jiiii(h) OrElse Global.j.i.i.j.i.EllipticCurve.CheckOrder(10UI, Global.j.j.j.i.jiiji.jjii(g), h) = 0 Then
+                    v = Global.j.j.j.i.BigInteger.Gcd(h, v)
+                    If v = CType(1UI, Global.j.j.j.i.BigInteger) Then
+                        If Not Global.j.j.i.j.i.jijijj.jiiii(h) OrElse Global.j.i.i.j.i.EllipticCurve.CheckOrder(10UI, Global.j.j.j.i.BigInteger.FromBit(g), h) = 0 Then
                             Exit Do
                         End If
                         FG.FieldBits = bitLength
@@ -256,7 +256,7 @@ Friend Class CurveParameterSearch : Implements System.ICloneable
                         Return True
                     End If
                     u *= v
-                    If u > CType(65535UI, Global.j.j.j.i.jiiji) Then Exit Do
+                    If u > CType(65535UI, Global.j.j.j.i.BigInteger) Then Exit Do
                     h /= v
                 Loop Until h <= n
             End If
@@ -279,6 +279,14 @@ Friend Class CurveParameters : Implements System.ICloneable
     Public OrderIndex As UInt32
     Public OrderStep As UInt32
     Public Cofactor As UInt32
+    ''' <summary>
+    ''' Order of the base point's group; zero until a curve has computed it.
+    ''' </summary>
+    Public GroupOrder As Global.j.j.j.i.BigInteger = CType(0UI, Global.j.j.j.i.BigInteger)
+    ''' <summary>
+    ''' Compressed base point; zero until a curve has computed it.
+    ''' </summary>
+    Public BasePoint As Global.j.j.j.i.BigInteger = CType(0UI, Global.j.j.j.i.BigInteger)
 #Region " Constructors"
     ''' <summary>
     ''' Copy Constructor
@@ -292,6 +300,8 @@ Friend Class CurveParameters : Implements System.ICloneable
         OrderIndex = o.OrderIndex
         OrderStep = o.OrderStep
         Cofactor = o.Cofactor
+        GroupOrder = o.GroupOrder
+        BasePoint = o.BasePoint
     End Sub
 
     Public Sub New(ByVal m As UInt32, ByVal d As UInt32, ByVal c As UInt32, ByVal s As UInt32, ByVal r As UInt32, ByVal k As UInt32, ByVal P As UInt32)

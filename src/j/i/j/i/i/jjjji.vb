@@ -101,9 +101,13 @@ Friend Class CurveSigner
     Private Shared orderBits As UInt32
     Private Shared randomSource As System.Security.Cryptography.RandomNumberGenerator
     Private Shared parameterTable() As Global.j.i.i.j.j.CurveParameters
-    Public Sub New(ByVal dfg As Global.j.i.j.j.j.jiijii)
+    Public Sub New(ByVal level As Integer)
+        Me.New(parameterTable(level))
+    End Sub
+
+    Public Sub New(ByVal dfg As Global.j.i.i.j.j.CurveParameters)
         MyBase.New(dfg)
-        CurveSigner.orderBits = GroupOrder.jijj()
+        CurveSigner.orderBits = GroupOrder.BitLength()
     End Sub
 
 
@@ -140,80 +144,80 @@ Friend Class CurveSigner
     ''' <summary>
     ''' Random scalar between 2 and the group order minus 2.
     ''' </summary>
-    Public Function RandomScalar() As Global.j.j.j.i.jiiji
+    Public Function RandomScalar() As Global.j.j.j.i.BigInteger
 
-        Dim scalar As Global.j.j.j.i.jiiji = CType(0UI, Global.j.j.j.i.jiiji)
+        Dim scalar As Global.j.j.j.i.BigInteger = CType(0UI, Global.j.j.j.i.BigInteger)
         While scalar < GroupOrder
-            scalar = (scalar << 15) + CType(Me.NextRandom(32768UI), Global.j.j.j.i.jiiji)
+            scalar = (scalar << 15) + CType(Me.NextRandom(32768UI), Global.j.j.j.i.BigInteger)
         End While
-        scalar = CType(2UI, Global.j.j.j.i.jiiji) + scalar Mod (GroupOrder - CType(3UI, Global.j.j.j.i.jiiji))
+        scalar = CType(2UI, Global.j.j.j.i.BigInteger) + scalar Mod (GroupOrder - CType(3UI, Global.j.j.j.i.BigInteger))
         Return scalar
     End Function
 
-    Public Function ComputePublicKey(ByVal a As Global.j.j.j.i.jiiji) As Global.j.j.j.i.jiiji
-        Dim exp As Global.j.j.j.i.jiiji = a
+    Public Function ComputePublicKey(ByVal a As Global.j.j.j.i.BigInteger) As Global.j.j.j.i.BigInteger
+        Dim exp As Global.j.j.j.i.BigInteger = a
 
         Return Global.j.i.i.j.i.EllipticCurve.CompressPoint(exp * Me.BasePoint)
     End Function
 
-    Public Function CreateSharedSecret(ByVal m As Global.j.j.j.i.jiiji, ByVal y As Global.j.j.j.i.jiiji) As Global.j.j.j.i.jiiji
-        Dim r As Global.j.j.j.i.jiiji = Me.RandomScalar()
+    Public Function CreateSharedSecret(ByVal m As Global.j.j.j.i.BigInteger, <Out()> ByRef y As Global.j.j.j.i.BigInteger) As Global.j.j.j.i.BigInteger
+        Dim r As Global.j.j.j.i.BigInteger = Me.RandomScalar()
         y = Global.j.i.i.j.i.EllipticCurve.CompressPoint(r * BasePoint)
         Return Global.j.i.i.j.i.EllipticCurve.GetX(r * MyBase.DecompressPoint(m))
     End Function
 
-    Public Function ComputeSharedSecret(ByVal a As Global.j.j.j.i.jiiji, ByVal m As Global.j.j.j.i.jiiji) As Global.j.j.j.i.jiiji
+    Public Function ComputeSharedSecret(ByVal a As Global.j.j.j.i.BigInteger, ByVal m As Global.j.j.j.i.BigInteger) As Global.j.j.j.i.BigInteger
         Dim j As Global.j.j.i.j.i.jijiji = a * MyBase.DecompressPoint(m)
         Return Global.j.i.i.j.i.EllipticCurve.GetX(j)
     End Function
 
-    Public Function SignSchnorr(ByVal a As Global.j.j.j.i.jiiji, ByVal m As Global.j.j.j.i.jiiji, ByVal hashFn As HashFunction, ByVal l As UInt32) As Global.j.j.i.i.j.jijiij
+    Public Function SignSchnorr(ByVal a As Global.j.j.j.i.BigInteger, ByVal m As Global.j.j.j.i.BigInteger, ByVal hashFn As HashFunction, ByVal l As UInt32) As Global.j.j.i.i.j.jijiij
         Dim e As New Global.j.j.i.i.j.jijiij
-        Dim b As Global.j.j.j.i.jiiji
+        Dim b As Global.j.j.j.i.BigInteger
         Do
             b = Me.RandomScalar()
-            Dim h As Global.j.j.j.i.jiiji = Global.j.i.i.j.i.EllipticCurve.GetX(b * BasePoint)
-            e.jiijijij = If(hashFn IsNot Nothing, hashFn(h + a, GroupOrder) Mod (Global.j.j.j.i.jiiji.jjii(l) - CType(1UI, Global.j.j.j.i.jiiji)), (h + a) Mod GroupOrder)
+            Dim h As Global.j.j.j.i.BigInteger = Global.j.i.i.j.i.EllipticCurve.GetX(b * BasePoint)
+            e.jiijijij = If(hashFn IsNot Nothing, hashFn(h + a, GroupOrder) Mod (Global.j.j.j.i.BigInteger.FromBit(l) - CType(1UI, Global.j.j.j.i.BigInteger)), (h + a) Mod GroupOrder)
 
-        Loop While e.jiijijij = CType(0UI, Global.j.j.j.i.jiiji)
+        Loop While e.jiijijij = CType(0UI, Global.j.j.j.i.BigInteger)
 
         e.jiijijji = (b + m * e.jiijijij) Mod GroupOrder
 
         Return e
     End Function
 
-    Public Function VerifySchnorr(ByVal a As Global.j.j.j.i.jiiji, ByVal h As Global.j.j.i.i.j.jijiij, ByVal m As Global.j.j.j.i.jiiji, ByVal hashFn As HashFunction, ByVal l As UInt32) As Boolean
-        Dim u As Global.j.j.j.i.jiiji = Global.j.i.i.j.i.EllipticCurve.GetX(h.jiijijji * BasePoint - h.jiijijij * MyBase.DecompressPoint(m))
+    Public Function VerifySchnorr(ByVal a As Global.j.j.j.i.BigInteger, ByVal h As Global.j.j.i.i.j.jijiij, ByVal m As Global.j.j.j.i.BigInteger, ByVal hashFn As HashFunction, ByVal l As UInt32) As Boolean
+        Dim u As Global.j.j.j.i.BigInteger = Global.j.i.i.j.i.EllipticCurve.GetX(h.jiijijji * BasePoint - h.jiijijij * MyBase.DecompressPoint(m))
 
-        Dim v As Global.j.j.j.i.jiiji
-        v = If(hashFn IsNot Nothing, hashFn(a + u, GroupOrder) Mod (Global.j.j.j.i.jiiji.jjii(l) - CType(1UI, Global.j.j.j.i.jiiji)), (a + u) Mod GroupOrder)
+        Dim v As Global.j.j.j.i.BigInteger
+        v = If(hashFn IsNot Nothing, hashFn(a + u, GroupOrder) Mod (Global.j.j.j.i.BigInteger.FromBit(l) - CType(1UI, Global.j.j.j.i.BigInteger)), (a + u) Mod GroupOrder)
         If Not (v = h.jiijijij) Then Return False
         Return True
     End Function
 
-    Public Function SignDsa(ByVal a As Global.j.j.j.i.jiiji, ByVal l As Global.j.j.j.i.jiiji, ByVal hashFn As HashFunction) As Global.j.j.i.i.j.jijiij
+    Public Function SignDsa(ByVal a As Global.j.j.j.i.BigInteger, ByVal l As Global.j.j.j.i.BigInteger, ByVal hashFn As HashFunction) As Global.j.j.i.i.j.jijiij
         Dim e As New Global.j.j.i.i.j.jijiij
-        Dim y As Global.j.j.j.i.jiiji
+        Dim y As Global.j.j.j.i.BigInteger
         Do
             y = Me.RandomScalar()
-            Dim h As Global.j.j.j.i.jiiji = Global.j.i.i.j.i.EllipticCurve.GetX(y * BasePoint)
+            Dim h As Global.j.j.j.i.BigInteger = Global.j.i.i.j.i.EllipticCurve.GetX(y * BasePoint)
             e.jiijijij = h Mod GroupOrder
-        Loop While e.jiijijij = CType(0UI, Global.j.j.j.i.jiiji)
-        e.jiijijji = Global.j.j.j.i.jiiji.jijj(y, GroupOrder) * (hashFn(a, GroupOrder) + l * e.jiijijij) Mod GroupOrder
+        Loop While e.jiijijij = CType(0UI, Global.j.j.j.i.BigInteger)
+        e.jiijijji = Global.j.j.j.i.BigInteger.ModInverse(y, GroupOrder) * (hashFn(a, GroupOrder) + l * e.jiijijij) Mod GroupOrder
         Return e
     End Function
 
-    Public Function VerifyDsa(ByVal a As Global.j.j.j.i.jiiji, ByVal h As Global.j.j.i.i.j.jijiij, ByVal m As Global.j.j.j.i.jiiji, ByVal hashFn As HashFunction) As Boolean
-        Dim n As Global.j.j.j.i.jiiji = Global.j.j.j.i.jiiji.jijj(h.jiijijji, GroupOrder)
-        Dim s As Global.j.j.j.i.jiiji = hashFn(a, GroupOrder) * n Mod GroupOrder
+    Public Function VerifyDsa(ByVal a As Global.j.j.j.i.BigInteger, ByVal h As Global.j.j.i.i.j.jijiij, ByVal m As Global.j.j.j.i.BigInteger, ByVal hashFn As HashFunction) As Boolean
+        Dim n As Global.j.j.j.i.BigInteger = Global.j.j.j.i.BigInteger.ModInverse(h.jiijijji, GroupOrder)
+        Dim s As Global.j.j.j.i.BigInteger = hashFn(a, GroupOrder) * n Mod GroupOrder
 
-        Dim t As Global.j.j.j.i.jiiji = h.jiijijij * n Mod GroupOrder
-        Dim c As Global.j.j.j.i.jiiji = Global.j.i.i.j.i.EllipticCurve.GetX(s * BasePoint + t * MyBase.DecompressPoint(m)) Mod GroupOrder
+        Dim t As Global.j.j.j.i.BigInteger = h.jiijijij * n Mod GroupOrder
+        Dim c As Global.j.j.j.i.BigInteger = Global.j.i.i.j.i.EllipticCurve.GetX(s * BasePoint + t * MyBase.DecompressPoint(m)) Mod GroupOrder
         If Not (c = h.jiijijij) Then Return False
         Return True
     End Function
 
-    Public Delegate Function HashFunction(ByVal value As Global.j.j.j.i.jiiji, ByVal modulus As Global.j.j.j.i.jiiji) As Global.j.j.j.i.jiiji
+    Public Delegate Function HashFunction(ByVal value As Global.j.j.j.i.BigInteger, ByVal modulus As Global.j.j.j.i.BigInteger) As Global.j.j.j.i.BigInteger
 End Class
 
 End Namespace
