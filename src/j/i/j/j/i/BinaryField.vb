@@ -265,8 +265,8 @@ Friend Class jiiiji
 
     ''' <summary>
     ''' Returns z with z² + z = <paramref name="a"/>, for <paramref name="a"/> of trace 0. With t
-    ''' of trace 1, z is the sum over i from 0 to n - 2 of a^(2^i) times the sum of t^(2^j) for j
-    ''' from i + 1 to n - 1, where n = m·d; the loop builds it by squaring, for odd and even n.
+    ''' of trace 1, n - 1 rounds of z = z² + w²·t and w = w² + a, from z = 0 and w = a, give such
+    ''' a z for odd and even n = m·d; a half-trace would serve odd n only.
     ''' </summary>
     Public Function jiiii(ByVal a() As UInteger) As UInteger()
         If traceOne Is Nothing Then
