@@ -48,6 +48,7 @@ Module Program
     End Function
 
     Private Function FromBytes(ByVal bytes As Byte()) As BigInteger
+        If bytes.Length = 0 Then Return New BigInteger()
         Dim words As UInteger() = Nothing
         KeyUtilities.BytesToWords(bytes, 0, bytes.Length, words)
         Dim result As New BigInteger()
