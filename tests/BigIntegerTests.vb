@@ -46,6 +46,7 @@ Public Class BigIntegerTests
         For k As Integer = 1 To p - 1
             Dim square As Integer = k * k Mod p
             Dim root As Numeric = FromBig(BigInteger.ModSqrt(ToBig(square), ToBig(p)))
+            Assert.InRange(root, Numeric.Zero, New Numeric(p - 1))
             Assert.Equal(New Numeric(square), root * root Mod p)
         Next
     End Sub

@@ -55,9 +55,10 @@ Namespace BitTools
 #Region "Write methods"
 
         Public Sub Collect(ByVal data As Byte(), ByVal bits As Integer)
-            ' Only the array reference is kept. bits is not stored, and the byte and bit positions
-            ' carry over from earlier use.
+            ' Only the array reference is kept, and bits is not stored. Access starts again at bit 0.
             bitsBuffer = data
+            bytePosition = 0
+            bitPosition = 0
         End Sub
 
         ''' <summary>

@@ -210,7 +210,8 @@ Namespace j.j.j.i
         End Function
 
         Public Overrides Function GetHashCode() As Integer
-            Return MyBase.GetHashCode
+            ' Built from the magnitude alone, as Equals compares magnitudes.
+            Return Me.GetDigit(0UI).GetHashCode() Xor Me.usedLength.GetHashCode()
         End Function
 
 
@@ -491,7 +492,7 @@ Namespace j.j.j.i
                     ' Tries p = 1, 2, ... until p^2 - 4*value is zero or a non-residue mod prime.
                     Dim d As BigInteger = (p * p - CType(4UI, BigInteger) * value) Mod prime
 
-                    If d < CType(0UI, BigInteger) Then
+                    If d.Negative AndAlso Not d.IsZero() Then
                         d += prime
                     End If
 
@@ -515,7 +516,7 @@ Namespace j.j.j.i
             ' The 5 mod 8 branch leaves root unreduced, so it is reduced here.
             root = root Mod prime
 
-            If root < CType(0UI, BigInteger) Then
+            If root.Negative AndAlso Not root.IsZero() Then
                 root += prime
             End If
 

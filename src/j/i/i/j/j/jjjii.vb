@@ -24,8 +24,8 @@ Friend Class CurveParameterSearch : Implements System.ICloneable
         reductionTerms = source.reductionTerms
         minimumOrder = source.minimumOrder
         maximumOrder = source.maximumOrder
-        orderTable = DirectCast(source.orderTable.Clone(), UInt32())
-        smallPrimeProduct = DirectCast(source.smallPrimeProduct.Clone(), Global.j.j.j.i.BigInteger)
+        orderTable = DirectCast(source.orderTable?.Clone(), UInt32())
+        smallPrimeProduct = DirectCast(source.smallPrimeProduct?.Clone(), Global.j.j.j.i.BigInteger)
     End Sub
 
     Public Sub New(ByVal bits As UInt32)
