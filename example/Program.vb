@@ -14,24 +14,24 @@ Module Program
         Dim message As BigInteger = FromBytes(Text.Encoding.UTF8.GetBytes(args(1)))
         Dim changed As BigInteger = FromBytes(Text.Encoding.UTF8.GetBytes(args(1) & "!"))
 
-        Dim privateKey As jiijji = Nothing
-        Dim publicKey As jiijji = Nothing
+        Dim privateKey As Key = Nothing
+        Dim publicKey As Key = Nothing
         KeyUtilities.GenerateKeyPair(CType(level, KeyUtilities.KeyStrength), privateKey, publicKey)
         Dim signer As New CurveSigner(level)
         Dim bits As UInteger = signer.GroupOrder.BitLength()
-        Console.WriteLine("level {0}: group order of {1} bits, public key {2}", level, bits, publicKey.jjii())
+        Console.WriteLine("level {0}: group order of {1} bits, public key {2}", level, bits, publicKey.GetValue())
 
-        Dim schnorr As jijiij = signer.SignSchnorr(message, privateKey.jjii(), AddressOf Hash, bits)
-        Console.WriteLine("Schnorr signature verifies: {0}", signer.VerifySchnorr(message, schnorr, publicKey.jjii(), AddressOf Hash, bits))
-        Console.WriteLine("Schnorr signature verifies the changed message: {0}", signer.VerifySchnorr(changed, schnorr, publicKey.jjii(), AddressOf Hash, bits))
+        Dim schnorr As Signature = signer.SignSchnorr(message, privateKey.GetValue(), AddressOf Hash, bits)
+        Console.WriteLine("Schnorr signature verifies: {0}", signer.VerifySchnorr(message, schnorr, publicKey.GetValue(), AddressOf Hash, bits))
+        Console.WriteLine("Schnorr signature verifies the changed message: {0}", signer.VerifySchnorr(changed, schnorr, publicKey.GetValue(), AddressOf Hash, bits))
 
-        Dim dsa As jijiij = signer.SignDsa(message, privateKey.jjii(), AddressOf Hash)
-        Console.WriteLine("DSA signature verifies: {0}", signer.VerifyDsa(message, dsa, publicKey.jjii(), AddressOf Hash))
-        Console.WriteLine("DSA signature verifies the changed message: {0}", signer.VerifyDsa(changed, dsa, publicKey.jjii(), AddressOf Hash))
+        Dim dsa As Signature = signer.SignDsa(message, privateKey.GetValue(), AddressOf Hash)
+        Console.WriteLine("DSA signature verifies: {0}", signer.VerifyDsa(message, dsa, publicKey.GetValue(), AddressOf Hash))
+        Console.WriteLine("DSA signature verifies the changed message: {0}", signer.VerifyDsa(changed, dsa, publicKey.GetValue(), AddressOf Hash))
 
         Dim ephemeral As BigInteger = Nothing
-        Dim sent As BigInteger = signer.CreateSharedSecret(publicKey.jjii(), ephemeral)
-        Dim received As BigInteger = signer.ComputeSharedSecret(privateKey.jjii(), ephemeral)
+        Dim sent As BigInteger = signer.CreateSharedSecret(publicKey.GetValue(), ephemeral)
+        Dim received As BigInteger = signer.ComputeSharedSecret(privateKey.GetValue(), ephemeral)
         Console.WriteLine("shared secret {0}, the same on both sides: {1}", sent, sent = received)
         Return 0
     End Function

@@ -5,27 +5,27 @@ Public Class BinaryFieldTests
     <InlineData(9UI, 7UI, 1UI, 17UI)>
     <InlineData(10UI, 17UI, 3UI, 9UI)>
     Public Sub InvertsTakesRootsAndSolvesQuadratics(ByVal m As UInteger, ByVal d As UInteger, ByVal c As UInteger, ByVal s As UInteger)
-        Dim field As New jiiiji(New CurveParameters(m, d, c, s, 0UI, 0UI, 1UI))
+        Dim field As New BinaryField(New CurveParameters(m, d, c, s, 0UI, 0UI, 1UI))
         Dim one As UInteger() = {1UI, 1UI}
         Dim solved As Integer = 0
         For i As Integer = 1 To 20
-            Dim a(jiiiji.ElementSize - 1) As UInteger
-            field.jiji(a)
-            Dim product As UInteger() = field.jjij(a, field.jjij(a))
-            field.jijj(product)
-            Assert.True(jiiiji.jjii(product, one))
+            Dim a(BinaryField.ElementSize - 1) As UInteger
+            field.NextElement(a)
+            Dim product As UInteger() = field.Multiply(a, field.Inverse(a))
+            field.Reduce(product)
+            Assert.True(BinaryField.AreEqual(product, one))
 
-            Dim root(jiiiji.ElementSize - 1) As UInteger
-            field.jjji(a, root)
-            Dim square As UInteger() = field.jjii(root)
-            field.jijj(square)
-            Assert.True(jiiiji.jjii(square, a))
+            Dim root(BinaryField.ElementSize - 1) As UInteger
+            field.SquareRoot(a, root)
+            Dim square As UInteger() = field.Square(root)
+            field.Reduce(square)
+            Assert.True(BinaryField.AreEqual(square, a))
 
-            If field.jjji(a) = 0 Then
-                Dim z As UInteger() = field.jiiii(a)
-                Dim zSquared As UInteger() = field.jjii(z)
-                field.jijj(zSquared)
-                Assert.True(jiiiji.jjii(field.jiji(zSquared, z), a))
+            If field.Trace(a) = 0 Then
+                Dim z As UInteger() = field.SolveQuadratic(a)
+                Dim zSquared As UInteger() = field.Square(z)
+                field.Reduce(zSquared)
+                Assert.True(BinaryField.AreEqual(field.Add(zSquared, z), a))
                 solved += 1
             End If
         Next
@@ -36,13 +36,13 @@ End Class
 Public Class EllipticCurveTests
     Public Shared ReadOnly Levels As New TheoryData(Of Integer)(Enumerable.Range(0, 10))
 
-    Private Shared Function IsInfinity(ByVal point As jijiji) As Boolean
-        Return point.jiijjiii.jjiijii(0) = 0UI AndAlso point.jiijjiij.jjiijii(0) = 0UI
+    Private Shared Function IsInfinity(ByVal point As CurvePoint) As Boolean
+        Return point.X.Coefficients(0) = 0UI AndAlso point.Y.Coefficients(0) = 0UI
     End Function
 
-    Private Shared Sub AssertSamePoint(ByVal expected As jijiji, ByVal actual As jijiji)
-        Assert.True(jiiiji.jjii(expected.jiijjiii.jjiijii, actual.jiijjiii.jjiijii))
-        Assert.True(jiiiji.jjii(expected.jiijjiij.jjiijii, actual.jiijjiij.jjiijii))
+    Private Shared Sub AssertSamePoint(ByVal expected As CurvePoint, ByVal actual As CurvePoint)
+        Assert.True(BinaryField.AreEqual(expected.X.Coefficients, actual.X.Coefficients))
+        Assert.True(BinaryField.AreEqual(expected.Y.Coefficients, actual.Y.Coefficients))
     End Sub
 
     <Theory>
@@ -50,16 +50,16 @@ Public Class EllipticCurveTests
     Public Sub DerivesItsGroupAndComputesOnPoints(ByVal level As Integer)
         Dim curve As New CurveSigner(level)
         Dim n As BigInteger = curve.GroupOrder
-        Dim g As jijiji = curve.BasePoint
+        Dim g As CurvePoint = curve.BasePoint
         Assert.False(IsInfinity(g))
         Assert.True(IsInfinity(n * g))
         AssertSamePoint(g + g + g, CType(3UI, BigInteger) * g)
-        AssertSamePoint(New jijiji(curve) - g, (n - CType(1UI, BigInteger)) * g)
+        AssertSamePoint(New CurvePoint(curve) - g, (n - CType(1UI, BigInteger)) * g)
 
         Dim a As BigInteger = curve.RandomScalar()
         Dim b As BigInteger = curve.RandomScalar()
-        Dim p As jijiji = a * g
-        Dim q As jijiji = b * g
+        Dim p As CurvePoint = a * g
+        Dim q As CurvePoint = b * g
         AssertSamePoint((a + b) * g, p + q)
         AssertSamePoint((a + a) * g, p + p)
         AssertSamePoint(((a + n - b) Mod n) * g, p - q)
@@ -67,7 +67,7 @@ Public Class EllipticCurveTests
         Assert.True(IsInfinity(New BigInteger() * p))
 
         AssertSamePoint(p, curve.DecompressPoint(EllipticCurve.CompressPoint(p)))
-        Assert.True(IsInfinity(curve.DecompressPoint(EllipticCurve.CompressPoint(New jijiji(curve)))))
+        Assert.True(IsInfinity(curve.DecompressPoint(EllipticCurve.CompressPoint(New CurvePoint(curve)))))
     End Sub
 
     <Fact>
@@ -88,11 +88,11 @@ Public Class CurveSignerTests
     Private Shared ReadOnly Hash As CurveSigner.HashFunction = Function(value, modulus) (value * value + CType(7UI, BigInteger)) Mod modulus
 
     Private Shared Sub NewKeyPair(ByVal level As Integer, ByRef privateKey As BigInteger, ByRef publicKey As BigInteger)
-        Dim first As j.j.i.i.i.jiijji = Nothing
-        Dim second As j.j.i.i.i.jiijji = Nothing
+        Dim first As j.j.i.i.i.Key = Nothing
+        Dim second As j.j.i.i.i.Key = Nothing
         KeyUtilities.GenerateKeyPair(CType(level, KeyUtilities.KeyStrength), first, second)
-        privateKey = first.jjii()
-        publicKey = second.jjii()
+        privateKey = first.GetValue()
+        publicKey = second.GetValue()
     End Sub
 
     <Theory>
@@ -127,13 +127,13 @@ Public Class CurveSignerTests
         Dim bits As UInteger = signer.GroupOrder.BitLength()
 
         For Each hashFn As CurveSigner.HashFunction In {Nothing, Hash}
-            Dim schnorr As j.j.i.i.j.jijiij = signer.SignSchnorr(message, privateKey, hashFn, bits)
+            Dim schnorr As j.j.i.i.j.Signature = signer.SignSchnorr(message, privateKey, hashFn, bits)
             Assert.True(signer.VerifySchnorr(message, schnorr, publicKey, hashFn, bits))
             Assert.False(signer.VerifySchnorr(changed, schnorr, publicKey, hashFn, bits))
             Assert.False(signer.VerifySchnorr(message, schnorr, otherPublic, hashFn, bits))
         Next
 
-        Dim dsa As j.j.i.i.j.jijiij = signer.SignDsa(message, privateKey, Hash)
+        Dim dsa As j.j.i.i.j.Signature = signer.SignDsa(message, privateKey, Hash)
         Assert.True(signer.VerifyDsa(message, dsa, publicKey, Hash))
         Assert.False(signer.VerifyDsa(changed, dsa, publicKey, Hash))
         Assert.False(signer.VerifyDsa(message, dsa, otherPublic, Hash))

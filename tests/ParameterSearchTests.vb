@@ -27,7 +27,7 @@ Public Class CurveParameterSearchTests
     Public Sub CountsThePointsOfEachCurve()
         Const bits As Integer = 7
         Const terms As Integer = 3
-        Dim counts As UInteger() = New jijjij(CUInt(bits), CUInt(terms)).jiji()
+        Dim counts As UInteger() = New PointCounter(CUInt(bits), CUInt(terms)).CountPoints()
         Dim multiply As Func(Of Integer, Integer, Integer) =
             Function(a, b)
                 Dim product As Integer = 0
@@ -53,11 +53,11 @@ Public Class CurveParameterSearchTests
 
     <Fact>
     Public Sub HoldsSmallPrimesAndTestsLargeOnes()
-        Dim primes As New jijijj(1000UI)
-        Assert.Equal(168UI, primes.jiijjiji)
-        Assert.Equal(2UI, primes.jiijjijj(0))
-        Assert.Equal(997UI, primes.jiijjijj(167))
-        Assert.True(jijijj.jiiii(ToBig(Numeric.Pow(2, 89) - 1)))
-        Assert.False(jijijj.jiiii(ToBig((Numeric.Pow(2, 61) - 1) * (Numeric.Pow(2, 31) - 1))))
+        Dim table As New Primes(1000UI)
+        Assert.Equal(168UI, table.Count)
+        Assert.Equal(2UI, table.Prime(0))
+        Assert.Equal(997UI, table.Prime(167))
+        Assert.True(Primes.IsProbablePrime(ToBig(Numeric.Pow(2, 89) - 1)))
+        Assert.False(Primes.IsProbablePrime(ToBig((Numeric.Pow(2, 61) - 1) * (Numeric.Pow(2, 31) - 1))))
     End Sub
 End Class

@@ -5,46 +5,46 @@ Namespace j.i.i.j.i
 ''' Group of points on an elliptic curve over a binary field.
 ''' </summary>
 Friend Class EllipticCurve
-    Inherits Global.j.i.j.j.i.jiiiji
+    Inherits Global.j.i.j.j.i.BinaryField
     Implements System.ICloneable
 
 #Region " Member Variables"
-    Public BasePoint As Global.j.j.i.j.i.jijiji
+    Public BasePoint As Global.j.j.i.j.i.CurvePoint
     Public GroupOrder As Global.j.j.j.i.BigInteger
-    Private curveCoefficient As Global.j.i.j.j.i.jiiijj = New Global.j.i.j.j.i.jiiijj()
+    Private curveCoefficient As Global.j.i.j.j.i.FieldElement = New Global.j.i.j.j.i.FieldElement()
 #End Region
 
 #Region " Constructors"
     Protected Sub New(ByVal source As EllipticCurve)
-        MyBase.New(DirectCast(source, Global.j.i.j.j.i.jiiiji))
+        MyBase.New(DirectCast(source, Global.j.i.j.j.i.BinaryField))
         If source.BasePoint IsNot Nothing Then
-            BasePoint = DirectCast(source.BasePoint.Clone(), Global.j.j.i.j.i.jijiji)
+            BasePoint = DirectCast(source.BasePoint.Clone(), Global.j.j.i.j.i.CurvePoint)
         End If
         GroupOrder = DirectCast(source.GroupOrder.Clone(), Global.j.j.j.i.BigInteger)
-        curveCoefficient = DirectCast(source.curveCoefficient.Clone(), Global.j.i.j.j.i.jiiijj)
+        curveCoefficient = DirectCast(source.curveCoefficient.Clone(), Global.j.i.j.j.i.FieldElement)
     End Sub
 
     Public Sub New(ByVal parameters As Global.j.i.i.j.j.CurveParameters)
         MyBase.New(parameters)
-        curveCoefficient.jjiiijj = Me
-        curveCoefficient.jjiijii(0) = 1UI
-        curveCoefficient.jjiijii(1) = parameters.OrderIndex
+        curveCoefficient.Field = Me
+        curveCoefficient.Coefficients(0) = 1UI
+        curveCoefficient.Coefficients(1) = parameters.OrderIndex
         Dim halfPower As UInteger = 1UI << CInt((parameters.FieldBits + 1UI) \ 2UI)
-        Dim lowerBound As UInteger = jijiijji - 2UI * halfPower
+        Dim lowerBound As UInteger = SubfieldSize - 2UI * halfPower
         Dim candidateOrder As UInteger = lowerBound + 2UI * parameters.OrderStep
         Dim divisor As Global.j.j.j.i.BigInteger = CType(candidateOrder * parameters.Cofactor, Global.j.j.j.i.BigInteger)
         GroupOrder = parameters.GroupOrder
         If GroupOrder = CType(0UI, Global.j.j.j.i.BigInteger) Then
-            Dim fieldSize As Global.j.j.j.i.BigInteger = Global.j.j.j.i.BigInteger.FromBit(jijiijij)
-            GroupOrder = Global.j.j.j.i.BigInteger.FromBit(jijjjij) + CType(1UI, Global.j.j.j.i.BigInteger) - LucasSequence(fieldSize - CType(candidateOrder - 1UI, Global.j.j.j.i.BigInteger), fieldSize, jijjjji)
+            Dim fieldSize As Global.j.j.j.i.BigInteger = Global.j.j.j.i.BigInteger.FromBit(SubfieldBits)
+            GroupOrder = Global.j.j.j.i.BigInteger.FromBit(ElementBits) + CType(1UI, Global.j.j.j.i.BigInteger) - LucasSequence(fieldSize - CType(candidateOrder - 1UI, Global.j.j.j.i.BigInteger), fieldSize, ExtensionDegree)
             GroupOrder /= divisor
             parameters.GroupOrder = GroupOrder
         End If
         If parameters.BasePoint = CType(0UI, Global.j.j.j.i.BigInteger) Then
-            jjiiiii = 0UI
+            GeneratorState = 0UI
             Do
                 BasePoint = divisor * Me.RandomPoint()
-            Loop While BasePoint.jiijjiii.jjiijii(0) + BasePoint.jiijjiij.jjiijii(0) = 0UI
+            Loop While BasePoint.X.Coefficients(0) + BasePoint.Y.Coefficients(0) = 0UI
             parameters.BasePoint = CompressPoint(BasePoint)
             Return
         End If
@@ -53,20 +53,20 @@ Friend Class EllipticCurve
 #End Region
 
 #Region " Points"
-    Public Function RandomPoint() As Global.j.j.i.j.i.jijiji
-        Dim point As New Global.j.j.i.j.i.jijiji(Me)
+    Public Function RandomPoint() As Global.j.j.i.j.i.CurvePoint
+        Dim point As New Global.j.j.i.j.i.CurvePoint(Me)
         Do
-            Me.jiji(point.jiijjiii.jjiijii)
+            Me.NextElement(point.X.Coefficients)
         Loop While SolveYEven(point) = 0
         Return point
     End Function
 
-    Public Shared Function CompressPoint(ByVal point As Global.j.j.i.j.i.jijiji) As Global.j.j.j.i.BigInteger
+    Public Shared Function CompressPoint(ByVal point As Global.j.j.i.j.i.CurvePoint) As Global.j.j.j.i.BigInteger
         Dim result As Global.j.j.j.i.BigInteger = CType(0UI, Global.j.j.j.i.BigInteger)
-        If point.jiijjiii.jjiijii(0) <> 0UI Then
+        If point.X.Coefficients(0) <> 0UI Then
             result = GetX(point)
-            result = result * CType(2UI, Global.j.j.j.i.BigInteger) + CType(LowBit(point.jiijjiij / point.jiijjiii), Global.j.j.j.i.BigInteger)
-        ElseIf point.jiijjiij.jjiijii(0) <> 0UI Then
+            result = result * CType(2UI, Global.j.j.j.i.BigInteger) + CType(LowBit(point.Y / point.X), Global.j.j.j.i.BigInteger)
+        ElseIf point.Y.Coefficients(0) <> 0UI Then
             result = CType(1UI, Global.j.j.j.i.BigInteger)
         Else
             result = CType(0UI, Global.j.j.j.i.BigInteger)
@@ -74,93 +74,93 @@ Friend Class EllipticCurve
         Return result
     End Function
 
-    Public Function DecompressPoint(ByVal compressed As Global.j.j.j.i.BigInteger) As Global.j.j.i.j.i.jijiji
+    Public Function DecompressPoint(ByVal compressed As Global.j.j.j.i.BigInteger) As Global.j.j.i.j.i.CurvePoint
         Dim value As Global.j.j.j.i.BigInteger = compressed
-        Dim point As Global.j.j.i.j.i.jijiji
+        Dim point As Global.j.j.i.j.i.CurvePoint
         Dim parity As UInteger = CUInt(value And CType(1UI, Global.j.j.j.i.BigInteger))
-        point = New Global.j.j.i.j.i.jijiji(Me)
+        point = New Global.j.j.i.j.i.CurvePoint(Me)
         value >>= 1
-        Me.jiji(value, point.jiijjiii.jjiijii)
-        If point.jiijjiii.jjiijii(0) <> 0UI OrElse parity <> 0UI Then
+        Me.FromInteger(value, point.X.Coefficients)
+        If point.X.Coefficients(0) <> 0UI OrElse parity <> 0UI Then
             Me.SolveY(point, parity)
         Else
-            point.jiijjiij = point.jiijjiii
+            point.Y = point.X
         End If
         Return point
     End Function
 
-    Public Shared Function GetX(ByVal point As Global.j.j.i.j.i.jijiji) As Global.j.j.j.i.BigInteger
-        Dim curve As EllipticCurve = point.jiijijjj
-        Return curve.jiiij(point.jiijjiii.jjiijii)
+    Public Shared Function GetX(ByVal point As Global.j.j.i.j.i.CurvePoint) As Global.j.j.j.i.BigInteger
+        Dim curve As EllipticCurve = point.Curve
+        Return curve.ToInteger(point.X.Coefficients)
     End Function
 
-    Public Function AddPoints(ByVal first As Global.j.j.i.j.i.jijiji, ByVal second As Global.j.j.i.j.i.jijiji) As Global.j.j.i.j.i.jijiji
-        Dim result As New Global.j.j.i.j.i.jijiji(first.jiijijjj)
-        If first.jiijjiii.jjiijii(0) + first.jiijjiij.jjiijii(0) = 0UI Then
+    Public Function AddPoints(ByVal first As Global.j.j.i.j.i.CurvePoint, ByVal second As Global.j.j.i.j.i.CurvePoint) As Global.j.j.i.j.i.CurvePoint
+        Dim result As New Global.j.j.i.j.i.CurvePoint(first.Curve)
+        If first.X.Coefficients(0) + first.Y.Coefficients(0) = 0UI Then
             result = second
-        ElseIf second.jiijjiii.jjiijii(0) + second.jiijjiij.jjiijii(0) = 0UI Then
+        ElseIf second.X.Coefficients(0) + second.Y.Coefficients(0) = 0UI Then
             result = first
         Else
             Dim p(385) As UInteger
             Dim o(385) As UInteger
             Dim q(385) As UInteger
             Dim r(385) As UInteger
-            o = Me.jiji(first.jiijjiii.jjiijii, second.jiijjiii.jjiijii)
+            o = Me.Add(first.X.Coefficients, second.X.Coefficients)
             If o(0) = 0UI Then
-                If Global.j.i.j.j.i.jiiiji.jjii(first.jiijjiij.jjiijii, second.jiijjiij.jjiijii) Then
-                    o = jjij(first.jiijjiii.jjiijii)
-                    q = jjij(o, first.jiijjiij.jjiijii)
-                    Me.jijj(q)
-                    p = Me.jiji(q, first.jiijjiii.jjiijii)
-                    o = jjii(p)
-                    Me.jijj(o)
-                    result.jiijjiii.jjiijii = Me.jiji(o, p)
-                    o = jjii(first.jiijjiii.jjiijii)
-                    q = jjij(p, result.jiijjiii.jjiijii)
-                    r = Me.jiji(o, q)
-                    Me.jijj(r)
-                    result.jiijjiij.jjiijii = Me.jiji(r, result.jiijjiii.jjiijii)
+                If Global.j.i.j.j.i.BinaryField.AreEqual(first.Y.Coefficients, second.Y.Coefficients) Then
+                    o = Inverse(first.X.Coefficients)
+                    q = Multiply(o, first.Y.Coefficients)
+                    Me.Reduce(q)
+                    p = Me.Add(q, first.X.Coefficients)
+                    o = Square(p)
+                    Me.Reduce(o)
+                    result.X.Coefficients = Me.Add(o, p)
+                    o = Square(first.X.Coefficients)
+                    q = Multiply(p, result.X.Coefficients)
+                    r = Me.Add(o, q)
+                    Me.Reduce(r)
+                    result.Y.Coefficients = Me.Add(r, result.X.Coefficients)
                 Else
-                    result.jiijjiii.jjiijii(0) = 0UI
-                    result.jiijjiij.jjiijii(0) = 0UI
+                    result.X.Coefficients(0) = 0UI
+                    result.Y.Coefficients(0) = 0UI
                 End If
             Else
-                q = jjij(o)
-                o = Me.jiji(first.jiijjiij.jjiijii, second.jiijjiij.jjiijii)
-                p = jjij(o, q)
-                Me.jijj(p)
-                o = jjii(p)
-                Me.jijj(o)
-                q = Me.jiji(o, p)
-                o = Me.jiji(q, first.jiijjiii.jjiijii)
-                result.jiijjiii.jjiijii = Me.jiji(o, second.jiijjiii.jjiijii)
-                o = Me.jiji(first.jiijjiii.jjiijii, result.jiijjiii.jjiijii)
-                q = jjij(p, o)
-                Me.jijj(q)
-                o = Me.jiji(q, result.jiijjiii.jjiijii)
-                result.jiijjiij.jjiijii = Me.jiji(o, first.jiijjiij.jjiijii)
+                q = Inverse(o)
+                o = Me.Add(first.Y.Coefficients, second.Y.Coefficients)
+                p = Multiply(o, q)
+                Me.Reduce(p)
+                o = Square(p)
+                Me.Reduce(o)
+                q = Me.Add(o, p)
+                o = Me.Add(q, first.X.Coefficients)
+                result.X.Coefficients = Me.Add(o, second.X.Coefficients)
+                o = Me.Add(first.X.Coefficients, result.X.Coefficients)
+                q = Multiply(p, o)
+                Me.Reduce(q)
+                o = Me.Add(q, result.X.Coefficients)
+                result.Y.Coefficients = Me.Add(o, first.Y.Coefficients)
             End If
         End If
         Return result
     End Function
 
-    Public Function SubtractPoints(ByVal first As Global.j.j.i.j.i.jijiji, ByVal second As Global.j.j.i.j.i.jijiji) As Global.j.j.i.j.i.jijiji
-        Dim negated As New Global.j.j.i.j.i.jijiji(Me)
-        Global.j.i.j.j.i.jiiiji.jijj(second.jiijjiii.jjiijii, negated.jiijjiii.jjiijii)
-        negated.jiijjiij.jjiijii = Me.jiji(second.jiijjiii.jjiijii, second.jiijjiij.jjiijii)
+    Public Function SubtractPoints(ByVal first As Global.j.j.i.j.i.CurvePoint, ByVal second As Global.j.j.i.j.i.CurvePoint) As Global.j.j.i.j.i.CurvePoint
+        Dim negated As New Global.j.j.i.j.i.CurvePoint(Me)
+        Global.j.i.j.j.i.BinaryField.Copy(second.X.Coefficients, negated.X.Coefficients)
+        negated.Y.Coefficients = Me.Add(second.X.Coefficients, second.Y.Coefficients)
         Return Me.AddPoints(first, negated)
     End Function
 
-    Public Shared Function MultiplyPoint(ByVal point As Global.j.j.i.j.i.jijiji, ByVal scalar As Global.j.j.j.i.BigInteger) As Global.j.j.i.j.i.jijiji
-        Dim result As New Global.j.j.i.j.i.jijiji(point.jiijijjj)
+    Public Shared Function MultiplyPoint(ByVal point As Global.j.j.i.j.i.CurvePoint, ByVal scalar As Global.j.j.j.i.BigInteger) As Global.j.j.i.j.i.CurvePoint
+        Dim result As New Global.j.j.i.j.i.CurvePoint(point.Curve)
         Dim tripled As Global.j.j.j.i.BigInteger = scalar * CType(3UI, Global.j.j.j.i.BigInteger)
-        result.jiijjiii.jjiijii(0) = 0UI
-        result.jiijjiij.jjiijii(0) = 0UI
+        result.X.Coefficients(0) = 0UI
+        result.Y.Coefficients(0) = 0UI
         If tripled.BitLength() = 0UI Then
             Return result
         End If
         Dim lastBit, bitIndex As UInteger
-        Dim addend As Global.j.j.i.j.i.jijiji = DirectCast(point.Clone(), Global.j.j.i.j.i.jijiji)
+        Dim addend As Global.j.j.i.j.i.CurvePoint = DirectCast(point.Clone(), Global.j.j.i.j.i.CurvePoint)
         lastBit = tripled.BitLength() - 1UI
         bitIndex = 1UI
         Do
@@ -181,28 +181,28 @@ Friend Class EllipticCurve
         Return result
     End Function
 
-    Private Function SolveYEven(ByVal point As Global.j.j.i.j.i.jijiji) As Integer
+    Private Function SolveYEven(ByVal point As Global.j.j.i.j.i.CurvePoint) As Integer
         Return Me.SolveY(point, 0UI)
     End Function
 
-    Private Function SolveY(ByVal point As Global.j.j.i.j.i.jijiji, ByVal parity As UInteger) As Integer
-        If point.jiijjiii.jjiijii(0) = 0UI Then
-            jjji(curveCoefficient.jjiijii, point.jiijjiij.jjiijii)
+    Private Function SolveY(ByVal point As Global.j.j.i.j.i.CurvePoint, ByVal parity As UInteger) As Integer
+        If point.X.Coefficients(0) = 0UI Then
+            SquareRoot(curveCoefficient.Coefficients, point.Y.Coefficients)
         Else
-            Dim rightSide As Global.j.i.j.j.i.jiiijj = SquareElement(point.jiijjiii) * point.jiijjiii + curveCoefficient
-            point.jiijjiij.jjiijii(0) = 0UI
-            If rightSide.jjiijii(0) <> 0UI Then
-                Dim quotient As Global.j.i.j.j.i.jiiijj
-                Dim root As New Global.j.i.j.j.i.jiiijj(DirectCast(Me, Global.j.i.j.j.i.jiiiji))
-                quotient = rightSide / SquareElement(point.jiijjiii)
-                If jjji(quotient.jjiijii) <> 0 Then
+            Dim rightSide As Global.j.i.j.j.i.FieldElement = SquareElement(point.X) * point.X + curveCoefficient
+            point.Y.Coefficients(0) = 0UI
+            If rightSide.Coefficients(0) <> 0UI Then
+                Dim quotient As Global.j.i.j.j.i.FieldElement
+                Dim root As New Global.j.i.j.j.i.FieldElement(DirectCast(Me, Global.j.i.j.j.i.BinaryField))
+                quotient = rightSide / SquareElement(point.X)
+                If Trace(quotient.Coefficients) <> 0 Then
                     Return 0
                 End If
-                root.jjiijii = jiiii(quotient.jjiijii)
+                root.Coefficients = SolveQuadratic(quotient.Coefficients)
                 If LowBit(root) <> parity Then
-                    root.jjiijii(1) = root.jjiijii(1) Xor 1UI
+                    root.Coefficients(1) = root.Coefficients(1) Xor 1UI
                 End If
-                point.jiijjiij = point.jiijjiii * root
+                point.Y = point.X * root
             End If
         End If
         Return 1
@@ -238,17 +238,17 @@ Friend Class EllipticCurve
         Return current
     End Function
 
-    Private Shared Function LowBit(ByVal element As Global.j.i.j.j.i.jiiijj) As UInteger
-        If element.jjiijii(0) = 0UI Then
+    Private Shared Function LowBit(ByVal element As Global.j.i.j.j.i.FieldElement) As UInteger
+        If element.Coefficients(0) = 0UI Then
             Return 0UI
         End If
-        Return element.jjiijii(1) And 1UI
+        Return element.Coefficients(1) And 1UI
     End Function
 
-    Private Shared Function SquareElement(ByVal element As Global.j.i.j.j.i.jiiijj) As Global.j.i.j.j.i.jiiijj
-        Dim result As New Global.j.i.j.j.i.jiiijj(element.jjiiijj)
-        result.jjiijii = element.jjiiijj.jjii(element.jjiijii)
-        element.jjiiijj.jijj(result.jjiijii)
+    Private Shared Function SquareElement(ByVal element As Global.j.i.j.j.i.FieldElement) As Global.j.i.j.j.i.FieldElement
+        Dim result As New Global.j.i.j.j.i.FieldElement(element.Field)
+        result.Coefficients = element.Field.Square(element.Coefficients)
+        element.Field.Reduce(result.Coefficients)
         Return result
     End Function
 #End Region

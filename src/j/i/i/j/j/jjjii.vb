@@ -40,11 +40,11 @@ Friend Class CurveParameterSearch : Implements System.ICloneable
 
         If reductionTerms = 0UI Then Exit Sub
 
-        Dim counter As New Global.j.j.i.j.j.jijjij(bits, reductionTerms)
+        Dim counter As New Global.j.j.i.j.j.PointCounter(bits, reductionTerms)
 
         minimumOrder = fieldSize - 2UI * bound
         maximumOrder = fieldSize + 2UI * bound
-        Dim orders() As UInt32 = counter.jiji()
+        Dim orders() As UInt32 = counter.CountPoints()
 
         orderTable = New UInt32(CInt(maximumOrder - minimumOrder)) {}
 
@@ -64,11 +64,11 @@ Friend Class CurveParameterSearch : Implements System.ICloneable
             index += 1UI
         End While
 
-        Dim primes As New Global.j.j.i.j.i.jijijj(1000UI)
+        Dim primes As New Global.j.j.i.j.i.Primes(1000UI)
         smallPrimeProduct = CType(1UI, Global.j.j.j.i.BigInteger)
         Dim k As UInt32 = 0UI
-        While k < primes.jiijjiji
-            smallPrimeProduct *= CType(primes.jiijjijj(CInt(k)), Global.j.j.j.i.BigInteger)
+        While k < primes.Count
+            smallPrimeProduct *= CType(primes.Prime(CInt(k)), Global.j.j.j.i.BigInteger)
             k += 1UI
         End While
     End Sub
@@ -240,7 +240,7 @@ Friend Class CurveParameterSearch : Implements System.ICloneable
                 Do
                     v = Global.j.j.j.i.BigInteger.Gcd(h, v)
                     If v = CType(1UI, Global.j.j.j.i.BigInteger) Then
-                        If Not Global.j.j.i.j.i.jijijj.jiiii(h) OrElse Global.j.i.i.j.i.EllipticCurve.CheckOrder(10UI, Global.j.j.j.i.BigInteger.FromBit(g), h) = 0 Then
+                        If Not Global.j.j.i.j.i.Primes.IsProbablePrime(h) OrElse Global.j.i.i.j.i.EllipticCurve.CheckOrder(10UI, Global.j.j.j.i.BigInteger.FromBit(g), h) = 0 Then
                             Exit Do
                         End If
                         FG.FieldBits = bitLength

@@ -7,10 +7,10 @@ Namespace j.i.j.i.i
 ''' </summary>
 Friend NotInheritable Class KeyUtilities
 
-    Public Shared Sub GenerateKeyPair(ByVal e As KeyUtilities.KeyStrength, <Out()> ByRef i As Global.j.j.i.i.i.jiijji, <Out()> ByRef n As Global.j.j.i.i.i.jiijji)
+    Public Shared Sub GenerateKeyPair(ByVal e As KeyUtilities.KeyStrength, <Out()> ByRef i As Global.j.j.i.i.i.Key, <Out()> ByRef n As Global.j.j.i.i.i.Key)
         Dim f As New Global.j.i.j.i.j.CurveSigner(CInt(e))
-        i = New Global.j.j.i.i.i.jiijji : i.jijj(e) : i.jiji(f.RandomScalar())
-        n = New Global.j.j.i.i.i.jiijji : n.jijj(e) : n.jiji(f.ComputePublicKey(i.jjii()))
+        i = New Global.j.j.i.i.i.Key : i.SetStrength(e) : i.SetValue(f.RandomScalar())
+        n = New Global.j.j.i.i.i.Key : n.SetStrength(e) : n.SetValue(f.ComputePublicKey(i.GetValue()))
     End Sub
 
     ''' <summary>
@@ -167,53 +167,53 @@ Friend Class CurveSigner
     End Function
 
     Public Function ComputeSharedSecret(ByVal a As Global.j.j.j.i.BigInteger, ByVal m As Global.j.j.j.i.BigInteger) As Global.j.j.j.i.BigInteger
-        Dim j As Global.j.j.i.j.i.jijiji = a * MyBase.DecompressPoint(m)
+        Dim j As Global.j.j.i.j.i.CurvePoint = a * MyBase.DecompressPoint(m)
         Return Global.j.i.i.j.i.EllipticCurve.GetX(j)
     End Function
 
-    Public Function SignSchnorr(ByVal a As Global.j.j.j.i.BigInteger, ByVal m As Global.j.j.j.i.BigInteger, ByVal hashFn As HashFunction, ByVal l As UInt32) As Global.j.j.i.i.j.jijiij
-        Dim e As New Global.j.j.i.i.j.jijiij
+    Public Function SignSchnorr(ByVal a As Global.j.j.j.i.BigInteger, ByVal m As Global.j.j.j.i.BigInteger, ByVal hashFn As HashFunction, ByVal l As UInt32) As Global.j.j.i.i.j.Signature
+        Dim e As New Global.j.j.i.i.j.Signature
         Dim b As Global.j.j.j.i.BigInteger
         Do
             b = Me.RandomScalar()
             Dim h As Global.j.j.j.i.BigInteger = Global.j.i.i.j.i.EllipticCurve.GetX(b * BasePoint)
-            e.jiijijij = If(hashFn IsNot Nothing, hashFn(h + a, GroupOrder) Mod (Global.j.j.j.i.BigInteger.FromBit(l) - CType(1UI, Global.j.j.j.i.BigInteger)), (h + a) Mod GroupOrder)
+            e.R = If(hashFn IsNot Nothing, hashFn(h + a, GroupOrder) Mod (Global.j.j.j.i.BigInteger.FromBit(l) - CType(1UI, Global.j.j.j.i.BigInteger)), (h + a) Mod GroupOrder)
 
-        Loop While e.jiijijij = CType(0UI, Global.j.j.j.i.BigInteger)
+        Loop While e.R = CType(0UI, Global.j.j.j.i.BigInteger)
 
-        e.jiijijji = (b + m * e.jiijijij) Mod GroupOrder
+        e.S = (b + m * e.R) Mod GroupOrder
 
         Return e
     End Function
 
-    Public Function VerifySchnorr(ByVal a As Global.j.j.j.i.BigInteger, ByVal h As Global.j.j.i.i.j.jijiij, ByVal m As Global.j.j.j.i.BigInteger, ByVal hashFn As HashFunction, ByVal l As UInt32) As Boolean
-        Dim u As Global.j.j.j.i.BigInteger = Global.j.i.i.j.i.EllipticCurve.GetX(h.jiijijji * BasePoint - h.jiijijij * MyBase.DecompressPoint(m))
+    Public Function VerifySchnorr(ByVal a As Global.j.j.j.i.BigInteger, ByVal h As Global.j.j.i.i.j.Signature, ByVal m As Global.j.j.j.i.BigInteger, ByVal hashFn As HashFunction, ByVal l As UInt32) As Boolean
+        Dim u As Global.j.j.j.i.BigInteger = Global.j.i.i.j.i.EllipticCurve.GetX(h.S * BasePoint - h.R * MyBase.DecompressPoint(m))
 
         Dim v As Global.j.j.j.i.BigInteger
         v = If(hashFn IsNot Nothing, hashFn(a + u, GroupOrder) Mod (Global.j.j.j.i.BigInteger.FromBit(l) - CType(1UI, Global.j.j.j.i.BigInteger)), (a + u) Mod GroupOrder)
-        If Not (v = h.jiijijij) Then Return False
+        If Not (v = h.R) Then Return False
         Return True
     End Function
 
-    Public Function SignDsa(ByVal a As Global.j.j.j.i.BigInteger, ByVal l As Global.j.j.j.i.BigInteger, ByVal hashFn As HashFunction) As Global.j.j.i.i.j.jijiij
-        Dim e As New Global.j.j.i.i.j.jijiij
+    Public Function SignDsa(ByVal a As Global.j.j.j.i.BigInteger, ByVal l As Global.j.j.j.i.BigInteger, ByVal hashFn As HashFunction) As Global.j.j.i.i.j.Signature
+        Dim e As New Global.j.j.i.i.j.Signature
         Dim y As Global.j.j.j.i.BigInteger
         Do
             y = Me.RandomScalar()
             Dim h As Global.j.j.j.i.BigInteger = Global.j.i.i.j.i.EllipticCurve.GetX(y * BasePoint)
-            e.jiijijij = h Mod GroupOrder
-        Loop While e.jiijijij = CType(0UI, Global.j.j.j.i.BigInteger)
-        e.jiijijji = Global.j.j.j.i.BigInteger.ModInverse(y, GroupOrder) * (hashFn(a, GroupOrder) + l * e.jiijijij) Mod GroupOrder
+            e.R = h Mod GroupOrder
+        Loop While e.R = CType(0UI, Global.j.j.j.i.BigInteger)
+        e.S = Global.j.j.j.i.BigInteger.ModInverse(y, GroupOrder) * (hashFn(a, GroupOrder) + l * e.R) Mod GroupOrder
         Return e
     End Function
 
-    Public Function VerifyDsa(ByVal a As Global.j.j.j.i.BigInteger, ByVal h As Global.j.j.i.i.j.jijiij, ByVal m As Global.j.j.j.i.BigInteger, ByVal hashFn As HashFunction) As Boolean
-        Dim n As Global.j.j.j.i.BigInteger = Global.j.j.j.i.BigInteger.ModInverse(h.jiijijji, GroupOrder)
+    Public Function VerifyDsa(ByVal a As Global.j.j.j.i.BigInteger, ByVal h As Global.j.j.i.i.j.Signature, ByVal m As Global.j.j.j.i.BigInteger, ByVal hashFn As HashFunction) As Boolean
+        Dim n As Global.j.j.j.i.BigInteger = Global.j.j.j.i.BigInteger.ModInverse(h.S, GroupOrder)
         Dim s As Global.j.j.j.i.BigInteger = hashFn(a, GroupOrder) * n Mod GroupOrder
 
-        Dim t As Global.j.j.j.i.BigInteger = h.jiijijij * n Mod GroupOrder
+        Dim t As Global.j.j.j.i.BigInteger = h.R * n Mod GroupOrder
         Dim c As Global.j.j.j.i.BigInteger = Global.j.i.i.j.i.EllipticCurve.GetX(s * BasePoint + t * MyBase.DecompressPoint(m)) Mod GroupOrder
-        If Not (c = h.jiijijij) Then Return False
+        If Not (c = h.R) Then Return False
         Return True
     End Function
 

@@ -10,7 +10,7 @@ Namespace j.i.j.j.i
 ''' entries above n are zero. Each coefficient is a GF(2^m) value in polynomial form, taken
 ''' modulo x^m + ReductionTerms, which is primitive, so x generates its log and antilog tables.
 ''' </remarks>
-Friend Class jiiiji
+Friend Class BinaryField
 #Region " Member Variables"
     ''' <summary>
     ''' Length of every element array: room for an unreduced product.
@@ -19,23 +19,23 @@ Friend Class jiiiji
     ''' <summary>
     ''' 2^m, the number of values a coefficient takes.
     ''' </summary>
-    Public jijiijji As UInteger
+    Public SubfieldSize As UInteger
     ''' <summary>
     ''' m, the bit length of a coefficient.
     ''' </summary>
-    Public jijiijij As UInteger
+    Public SubfieldBits As UInteger
     ''' <summary>
     ''' m·d, the bit length of the field.
     ''' </summary>
-    Public jijjjij As UInteger
+    Public ElementBits As UInteger
     ''' <summary>
     ''' d, the degree of the extension.
     ''' </summary>
-    Public jijjjji As UInteger
+    Public ExtensionDegree As UInteger
     ''' <summary>
     ''' State of the field's deterministic pseudo-random generator.
     ''' </summary>
-    Public jjiiiii As UInteger
+    Public GeneratorState As UInteger
     Private exponent As Integer
     Private logTable() As Integer
     ''' <summary>
@@ -49,12 +49,12 @@ Friend Class jiiiji
 #End Region
 
 #Region " Constructors"
-    Protected Sub New(ByVal source As jiiiji)
-        jijiijji = source.jijiijji
-        jijiijij = source.jijiijij
-        jijjjij = source.jijjjij
-        jijjjji = source.jijjjji
-        jjiiiii = source.jjiiiii
+    Protected Sub New(ByVal source As BinaryField)
+        SubfieldSize = source.SubfieldSize
+        SubfieldBits = source.SubfieldBits
+        ElementBits = source.ElementBits
+        ExtensionDegree = source.ExtensionDegree
+        GeneratorState = source.GeneratorState
         exponent = source.exponent
         logTable = source.logTable
         antilogTable = source.antilogTable
@@ -62,12 +62,12 @@ Friend Class jiiiji
     End Sub
 
     Public Sub New(ByVal parameters As Global.j.i.i.j.j.CurveParameters)
-        jijiijij = parameters.FieldBits
-        jijjjji = parameters.Degree
-        jijjjij = jijiijij * jijjjji
-        jijiijji = 1UI << CInt(jijiijij)
+        SubfieldBits = parameters.FieldBits
+        ExtensionDegree = parameters.Degree
+        ElementBits = SubfieldBits * ExtensionDegree
+        SubfieldSize = 1UI << CInt(SubfieldBits)
         exponent = CInt(parameters.Exponent)
-        Dim order As Integer = CInt(jijiijji) - 1
+        Dim order As Integer = CInt(SubfieldSize) - 1
         logTable = New Integer(order) {}
         antilogTable = New UInteger(2 * order - 1) {}
         Dim value As UInteger = 1UI
@@ -76,8 +76,8 @@ Friend Class jiiiji
             antilogTable(i + order) = value
             logTable(CInt(value)) = i
             value <<= 1
-            If value >= jijiijji Then
-                value = value Xor jijiijji Xor parameters.ReductionTerms
+            If value >= SubfieldSize Then
+                value = value Xor SubfieldSize Xor parameters.ReductionTerms
             End If
         Next
     End Sub
@@ -87,12 +87,12 @@ Friend Class jiiiji
     ''' <summary>
     ''' Fills <paramref name="a"/> with the generator's next element.
     ''' </summary>
-    Public Sub jiji(ByVal a() As UInteger)
-        For i As Integer = 1 To CInt(jijjjji)
-            jjiiiii = jjiiiii * 1664525UI + 1013904223UI
-            a(i) = (jjiiiii >> 16) And (jijiijji - 1UI)
+    Public Sub NextElement(ByVal a() As UInteger)
+        For i As Integer = 1 To CInt(ExtensionDegree)
+            GeneratorState = GeneratorState * 1664525UI + 1013904223UI
+            a(i) = (GeneratorState >> 16) And (SubfieldSize - 1UI)
         Next
-        a(0) = jijjjji
+        a(0) = ExtensionDegree
         Normalize(a)
     End Sub
 
@@ -100,23 +100,23 @@ Friend Class jiiiji
     ''' Sets <paramref name="a"/> to the element whose coefficient i is bits i·m to i·m + m - 1
     ''' of <paramref name="value"/>.
     ''' </summary>
-    Public Sub jiji(ByVal value As Global.j.j.j.i.BigInteger, ByVal a() As UInteger)
-        Dim bits As Integer = CInt(jijiijij)
-        For i As Integer = 1 To CInt(jijjjji)
+    Public Sub FromInteger(ByVal value As Global.j.j.j.i.BigInteger, ByVal a() As UInteger)
+        Dim bits As Integer = CInt(SubfieldBits)
+        For i As Integer = 1 To CInt(ExtensionDegree)
             a(i) = 0UI
             For bit As Integer = 0 To bits - 1
                 a(i) = a(i) Or (CUInt(value.TestBit(CUInt((i - 1) * bits + bit))) << bit)
             Next
         Next
-        a(0) = jijjjji
+        a(0) = ExtensionDegree
         Normalize(a)
     End Sub
 
     ''' <summary>
     ''' The integer whose bits i·m to i·m + m - 1 are coefficient i of <paramref name="a"/>.
     ''' </summary>
-    Public Function jiiij(ByVal a() As UInteger) As Global.j.j.j.i.BigInteger
-        Dim bits As Integer = CInt(jijiijij)
+    Public Function ToInteger(ByVal a() As UInteger) As Global.j.j.j.i.BigInteger
+        Dim bits As Integer = CInt(SubfieldBits)
         Dim result As New Global.j.j.j.i.BigInteger()
         For i As Integer = 1 To CInt(a(0))
             For bit As Integer = 0 To bits - 1
@@ -128,7 +128,7 @@ Friend Class jiiiji
         Return result
     End Function
 
-    Public Shared Function jjii(ByVal a() As UInteger, ByVal b() As UInteger) As Boolean
+    Public Shared Function AreEqual(ByVal a() As UInteger, ByVal b() As UInteger) As Boolean
         For i As Integer = 0 To CInt(a(0))
             If a(i) <> b(i) Then
                 Return False
@@ -140,7 +140,7 @@ Friend Class jiiiji
     ''' <summary>
     ''' Copies <paramref name="source"/> into <paramref name="target"/>.
     ''' </summary>
-    Public Shared Sub jijj(ByVal source() As UInteger, ByVal target() As UInteger)
+    Public Shared Sub Copy(ByVal source() As UInteger, ByVal target() As UInteger)
         Array.Copy(source, target, source.Length)
     End Sub
 #End Region
@@ -149,7 +149,7 @@ Friend Class jiiiji
     ''' <summary>
     ''' The sum; unreduced operands give an unreduced sum.
     ''' </summary>
-    Public Function jiji(ByVal a() As UInteger, ByVal b() As UInteger) As UInteger()
+    Public Function Add(ByVal a() As UInteger, ByVal b() As UInteger) As UInteger()
         Dim result(ElementSize - 1) As UInteger
         result(0) = Math.Max(a(0), b(0))
         For i As Integer = 1 To CInt(result(0))
@@ -162,7 +162,7 @@ Friend Class jiiiji
     ''' <summary>
     ''' The square, unreduced: coefficient i moves to 2i, as the cross terms cancel.
     ''' </summary>
-    Public Function jjii(ByVal a() As UInteger) As UInteger()
+    Public Function Square(ByVal a() As UInteger) As UInteger()
         Dim result(ElementSize - 1) As UInteger
         For i As Integer = 1 To CInt(a(0))
             result(2 * i - 1) = Multiply(a(i), a(i))
@@ -175,7 +175,7 @@ Friend Class jiiiji
     ''' <summary>
     ''' The product, unreduced.
     ''' </summary>
-    Public Function jjij(ByVal a() As UInteger, ByVal b() As UInteger) As UInteger()
+    Public Function Multiply(ByVal a() As UInteger, ByVal b() As UInteger) As UInteger()
         Dim result(ElementSize - 1) As UInteger
         For i As Integer = 1 To CInt(a(0))
             For j As Integer = 1 To CInt(b(0))
@@ -191,15 +191,15 @@ Friend Class jiiiji
     ''' Reduces <paramref name="a"/> in place: x^d = x^c + 1 moves each coefficient from the top
     ''' down to d into two lower ones.
     ''' </summary>
-    Public Sub jijj(ByVal a() As UInteger)
-        Dim degree As Integer = CInt(jijjjji)
+    Public Sub Reduce(ByVal a() As UInteger)
+        Dim degree As Integer = CInt(ExtensionDegree)
         For i As Integer = CInt(a(0)) To degree + 1 Step -1
             Dim coefficient As UInteger = a(i)
             a(i) = 0UI
             a(i - degree + exponent) = a(i - degree + exponent) Xor coefficient
             a(i - degree) = a(i - degree) Xor coefficient
         Next
-        a(0) = Math.Min(a(0), jijjjji)
+        a(0) = Math.Min(a(0), ExtensionDegree)
         Normalize(a)
     End Sub
 
@@ -208,17 +208,17 @@ Friend Class jiiiji
     ''' h·a = v modulo the field polynomial while u and v fall in degree, until u is a nonzero
     ''' constant.
     ''' </summary>
-    Public Function jjij(ByVal a() As UInteger) As UInteger()
+    Public Function Inverse(ByVal a() As UInteger) As UInteger()
         Dim u(ElementSize - 1) As UInteger
         Dim v(ElementSize - 1) As UInteger
         Dim g(ElementSize - 1) As UInteger
         Dim h(ElementSize - 1) As UInteger
         Dim result(ElementSize - 1) As UInteger
-        jijj(a, u)
-        v(0) = jijjjji + 1UI
+        Copy(a, u)
+        v(0) = ExtensionDegree + 1UI
         v(1) = 1UI
         v(exponent + 1) = 1UI
-        v(CInt(jijjjji) + 1) = 1UI
+        v(CInt(ExtensionDegree) + 1) = 1UI
         g(0) = 1UI
         g(1) = 1UI
         While u(0) > 1UI
@@ -242,12 +242,12 @@ Friend Class jiiiji
     ''' <summary>
     ''' The trace, 0 or 1: the sum of a^(2^i) for i from 0 to m·d - 1.
     ''' </summary>
-    Public Function jjji(ByVal a() As UInteger) As Integer
+    Public Function Trace(ByVal a() As UInteger) As Integer
         Dim power() As UInteger = a
         Dim sum() As UInteger = a
-        For i As Integer = 2 To CInt(jijjjij)
+        For i As Integer = 2 To CInt(ElementBits)
             power = SquareReduced(power)
-            sum = jiji(sum, power)
+            sum = Add(sum, power)
         Next
         Return If(sum(0) = 0UI, 0, CInt(sum(1)))
     End Function
@@ -255,12 +255,12 @@ Friend Class jiiiji
     ''' <summary>
     ''' Sets <paramref name="r"/> to the square root of <paramref name="a"/>, a^(2^(m·d - 1)).
     ''' </summary>
-    Public Sub jjji(ByVal a() As UInteger, ByVal r() As UInteger)
+    Public Sub SquareRoot(ByVal a() As UInteger, ByVal r() As UInteger)
         Dim root() As UInteger = a
-        For i As Integer = 2 To CInt(jijjjij)
+        For i As Integer = 2 To CInt(ElementBits)
             root = SquareReduced(root)
         Next
-        jijj(root, r)
+        Copy(root, r)
     End Sub
 
     ''' <summary>
@@ -268,18 +268,18 @@ Friend Class jiiiji
     ''' of trace 1, n - 1 rounds of z = z² + w²·t and w = w² + a, from z = 0 and w = a, give such
     ''' a z for odd and even n = m·d; a half-trace would serve odd n only.
     ''' </summary>
-    Public Function jiiii(ByVal a() As UInteger) As UInteger()
+    Public Function SolveQuadratic(ByVal a() As UInteger) As UInteger()
         If traceOne Is Nothing Then
             traceOne = FindTraceOne()
         End If
         Dim z(ElementSize - 1) As UInteger
         Dim w() As UInteger = a
-        For i As Integer = 2 To CInt(jijjjij)
+        For i As Integer = 2 To CInt(ElementBits)
             Dim wSquared() As UInteger = SquareReduced(w)
-            Dim product() As UInteger = jjij(wSquared, traceOne)
-            jijj(product)
-            z = jiji(SquareReduced(z), product)
-            w = jiji(wSquared, a)
+            Dim product() As UInteger = Multiply(wSquared, traceOne)
+            Reduce(product)
+            z = Add(SquareReduced(z), product)
+            w = Add(wSquared, a)
         Next
         Return z
     End Function
@@ -294,12 +294,12 @@ Friend Class jiiiji
     End Function
 
     Private Function Inverse(ByVal a As UInteger) As UInteger
-        Return antilogTable(CInt(jijiijji) - 1 - logTable(CInt(a)))
+        Return antilogTable(CInt(SubfieldSize) - 1 - logTable(CInt(a)))
     End Function
 
     Private Function SquareReduced(ByVal a() As UInteger) As UInteger()
-        Dim result() As UInteger = jjii(a)
-        jijj(result)
+        Dim result() As UInteger = Square(a)
+        Reduce(result)
         Return result
     End Function
 
@@ -320,11 +320,11 @@ Friend Class jiiiji
     ''' </summary>
     Private Function FindTraceOne() As UInteger()
         Dim candidate(ElementSize - 1) As UInteger
-        For i As Integer = 1 To CInt(jijjjji)
+        For i As Integer = 1 To CInt(ExtensionDegree)
             candidate(0) = CUInt(i)
-            For bit As Integer = 0 To CInt(jijiijij) - 1
+            For bit As Integer = 0 To CInt(SubfieldBits) - 1
                 candidate(i) = 1UI << bit
-                If jjji(candidate) = 1 Then
+                If Trace(candidate) = 1 Then
                     Return candidate
                 End If
             Next

@@ -4,8 +4,8 @@ Namespace j.j.i.i.j
 ''' <summary>
 ''' Signature (r, s).
 ''' </summary>
-Friend Class jijiij
-    Public jiijijij As Global.j.j.j.i.BigInteger
-    Public jiijijji As Global.j.j.j.i.BigInteger
+Friend Class Signature
+    Public R As Global.j.j.j.i.BigInteger
+    Public S As Global.j.j.j.i.BigInteger
 End Class
 End Namespace

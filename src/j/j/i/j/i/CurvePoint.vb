@@ -4,47 +4,47 @@ Namespace j.j.i.j.i
 ''' <summary>
 ''' Point on an <see cref="Global.j.i.i.j.i.EllipticCurve"/>; x = y = 0 is the point at infinity.
 ''' </summary>
-Friend Class jijiji
+Friend Class CurvePoint
     Implements System.ICloneable
 
     ''' <summary>
     ''' The curve of the point.
     ''' </summary>
-    Public jiijijjj As Global.j.i.i.j.i.EllipticCurve
+    Public Curve As Global.j.i.i.j.i.EllipticCurve
     ''' <summary>
     ''' The x coordinate.
     ''' </summary>
-    Public jiijjiii As Global.j.i.j.j.i.jiiijj
+    Public X As Global.j.i.j.j.i.FieldElement
     ''' <summary>
     ''' The y coordinate.
     ''' </summary>
-    Public jiijjiij As Global.j.i.j.j.i.jiiijj
+    Public Y As Global.j.i.j.j.i.FieldElement
 
     Public Sub New(ByVal curve As Global.j.i.i.j.i.EllipticCurve)
-        jiijijjj = curve
-        jiijjiii = New Global.j.i.j.j.i.jiiijj(curve)
-        jiijjiij = New Global.j.i.j.j.i.jiiijj(curve)
+        Me.Curve = curve
+        X = New Global.j.i.j.j.i.FieldElement(curve)
+        Y = New Global.j.i.j.j.i.FieldElement(curve)
     End Sub
 
 #Region " Operators"
-    Public Shared Operator +(ByVal left As jijiji, ByVal right As jijiji) As jijiji
-        Return left.jiijijjj.AddPoints(left, right)
+    Public Shared Operator +(ByVal left As CurvePoint, ByVal right As CurvePoint) As CurvePoint
+        Return left.Curve.AddPoints(left, right)
     End Operator
 
-    Public Shared Operator -(ByVal left As jijiji, ByVal right As jijiji) As jijiji
-        Return left.jiijijjj.SubtractPoints(left, right)
+    Public Shared Operator -(ByVal left As CurvePoint, ByVal right As CurvePoint) As CurvePoint
+        Return left.Curve.SubtractPoints(left, right)
     End Operator
 
-    Public Shared Operator *(ByVal scalar As Global.j.j.j.i.BigInteger, ByVal point As jijiji) As jijiji
+    Public Shared Operator *(ByVal scalar As Global.j.j.j.i.BigInteger, ByVal point As CurvePoint) As CurvePoint
         Return Global.j.i.i.j.i.EllipticCurve.MultiplyPoint(point, scalar)
     End Operator
 #End Region
 
 #Region " Interface ICloneable (Public Methods)"
     Public Function Clone() As Object Implements System.ICloneable.Clone
-        Dim copy As New jijiji(jiijijjj)
-        copy.jiijjiii = DirectCast(jiijjiii.Clone(), Global.j.i.j.j.i.jiiijj)
-        copy.jiijjiij = DirectCast(jiijjiij.Clone(), Global.j.i.j.j.i.jiiijj)
+        Dim copy As New CurvePoint(Curve)
+        copy.X = DirectCast(X.Clone(), Global.j.i.j.j.i.FieldElement)
+        copy.Y = DirectCast(Y.Clone(), Global.j.i.j.j.i.FieldElement)
         Return copy
     End Function
 #End Region

@@ -4,12 +4,12 @@ Namespace j.j.i.j.i
 ''' <summary>
 ''' The primes below a limit, and a probable-prime test.
 ''' </summary>
-Friend Class jijijj
+Friend Class Primes
     Private primes() As UInteger
     ''' <summary>
     ''' The number of primes held.
     ''' </summary>
-    Public jiijjiji As UInteger
+    Public Count As UInteger
 
     ''' <summary>
     ''' Sieves the primes below <paramref name="limit"/>.
@@ -26,20 +26,20 @@ Friend Class jijijj
             End If
         Next
         primes = found.ToArray()
-        jiijjiji = CUInt(primes.Length)
+        Count = CUInt(primes.Length)
     End Sub
 
     ''' <summary>
     ''' The prime at <paramref name="index"/>, from 0.
     ''' </summary>
-    Public Function jiijjijj(ByVal index As Integer) As UInteger
+    Public Function Prime(ByVal index As Integer) As UInteger
         Return primes(index)
     End Function
 
     ''' <summary>
     ''' Miller-Rabin test of an odd <paramref name="n"/> above 23 to the prime bases up to 23.
     ''' </summary>
-    Public Shared Function jiiii(ByVal n As Global.j.j.j.i.BigInteger) As Boolean
+    Public Shared Function IsProbablePrime(ByVal n As Global.j.j.j.i.BigInteger) As Boolean
         Dim one As Global.j.j.j.i.BigInteger = CType(1UI, Global.j.j.j.i.BigInteger)
         Dim nMinusOne As Global.j.j.j.i.BigInteger = n - one
         Dim shift As Integer = 0

@@ -10,7 +10,7 @@ Namespace j.j.i.j.j
 ''' Tr(g^(j - i)), so the count for b is 2 + 2·#{i : Tr(g^i) = Tr(g^(j - i))}: a cyclic
 ''' correlation of the traces of the powers of g, taken here 64 bits at a time.
 ''' </remarks>
-Friend Class jijjij
+Friend Class PointCounter
     Private bitLength As Integer
     Private reductionTerms As UInteger
 
@@ -27,7 +27,7 @@ Friend Class jijjij
     ''' Returns the point counts; entry b, from 1 to 2^bits - 1, is that of the curve with
     ''' coefficient b.
     ''' </summary>
-    Public Function jiji() As UInteger()
+    Public Function CountPoints() As UInteger()
         Dim order As Integer = (1 << bitLength) - 1
         Dim power(order - 1) As Integer
         Dim logarithm(order) As Integer
