@@ -95,25 +95,25 @@ Namespace j.j.j.i
 
 
         Shared Operator /(ByVal left As BigInteger, ByVal right As BigInteger) As BigInteger
-            Dim res As New BigInteger()
-            Dim res2 As New BigInteger()
+            Dim quotient As New BigInteger()
+            Dim remainder As New BigInteger()
 
-            res.Divide(left, right, res2)
-            res.Negative = left.Negative Xor right.Negative
+            quotient.Divide(left, right, remainder)
+            quotient.Negative = left.Negative Xor right.Negative
 
-            Return res
+            Return quotient
         End Operator
 
 
         Shared Operator Mod(ByVal left As BigInteger, ByVal right As BigInteger) As BigInteger
-            Dim res As New BigInteger()
-            Dim res2 As New BigInteger()
+            Dim remainder As New BigInteger()
+            Dim quotient As New BigInteger()
 
-            res2.Divide(left, right, res)
+            quotient.Divide(left, right, remainder)
             ' The remainder takes the dividend's sign, so -7 Mod 2 gives -1.
-            res.Negative = left.Negative
+            remainder.Negative = left.Negative
 
-            Return res
+            Return remainder
         End Operator
 
 
@@ -744,10 +744,10 @@ Namespace j.j.j.i
             ' Runs one digit past usedLength so the bit carried out of the top digit lands in a
             ' new digit. The bound is read once, before SetDigit grows usedLength.
             For i As UInteger = 0UI To Me.usedLength
-                Dim sh As UInteger = Me.GetDigit(i)
+                Dim digit As UInteger = Me.GetDigit(i)
 
-                Me.SetDigit(i, CType(((sh << 1) + overflow), UInteger))
-                overflow = (sh >> 31)
+                Me.SetDigit(i, CType(((digit << 1) + overflow), UInteger))
+                overflow = (digit >> 31)
             Next i
         End Sub
 
@@ -761,11 +761,11 @@ Namespace j.j.j.i
             While i > 0UI
                 i -= 1UI
 
-                Dim sh As UInteger = Me.GetDigit(i)
+                Dim digit As UInteger = Me.GetDigit(i)
 
-                Me.SetDigit(i, ((sh >> 1) + overflow))
+                Me.SetDigit(i, ((digit >> 1) + overflow))
                 ' The dropped low bit moves to the top of the next lower digit.
-                overflow = (sh << 31)
+                overflow = (digit << 31)
             End While
 
             If (overflow = 0UI) Then
@@ -810,27 +810,27 @@ Namespace j.j.j.i
 
             ' Inclusive of length so that a final carry becomes a new top digit.
             For j As UInteger = 0UI To length
-                Dim tik As UInteger = Me.GetDigit(j)
+                Dim sum As UInteger = Me.GetDigit(j)
 
-                tik = tik + carry
+                sum = sum + carry
 
-                If tik < carry Then
+                If sum < carry Then
                     carry = 1UI
                 Else
                     carry = 0UI
                 End If
 
 
-                Dim t As UInteger = value.GetDigit(j)
+                Dim digit As UInteger = value.GetDigit(j)
 
 
-                tik = tik + t
+                sum = sum + digit
 
-                If tik < t Then
+                If sum < digit Then
                     carry = carry + 1UI
                 End If
 
-                Me.SetDigit(j, tik)
+                Me.SetDigit(j, sum)
             Next j
         End Sub
 
@@ -909,20 +909,20 @@ Namespace j.j.j.i
         ''' this first.
         ''' </summary>
         Private Sub SubtractMagnitude(ByVal value As BigInteger)
-            Dim overflow As UInteger = 0UI
+            Dim borrow As UInteger = 0UI
             Dim len As UInteger = Me.usedLength
             Dim i As UInteger = 0UI
 
             While i < len
-                Dim product As UInteger = value.GetDigit(i)
+                Dim subtrahend As UInteger = value.GetDigit(i)
 
-                product = product + overflow
+                subtrahend = subtrahend + borrow
 
-                If product >= overflow Then
+                If subtrahend >= borrow Then
                     Dim x As UInteger = Me.GetDigit(i)
-                    Dim y As UInteger = (x - product)
+                    Dim y As UInteger = (x - subtrahend)
 
-                    overflow = If(y > x, 1UI, 0UI)
+                    borrow = If(y > x, 1UI, 0UI)
                     Me.SetDigit(i, y)
                 End If
 

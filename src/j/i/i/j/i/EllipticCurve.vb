@@ -101,7 +101,7 @@ Friend Class EllipticCurve
         ElseIf second.X.Coefficients(0) + second.Y.Coefficients(0) = 0UI Then
             result = first
         Else
-            Dim p(385) As UInteger
+            Dim slope(385) As UInteger
             Dim o(385) As UInteger
             Dim q(385) As UInteger
             Dim r(385) As UInteger
@@ -111,12 +111,12 @@ Friend Class EllipticCurve
                     o = Inverse(first.X.Coefficients)
                     q = Multiply(o, first.Y.Coefficients)
                     Me.Reduce(q)
-                    p = Me.Add(q, first.X.Coefficients)
-                    o = Square(p)
+                    slope = Me.Add(q, first.X.Coefficients)
+                    o = Square(slope)
                     Me.Reduce(o)
-                    result.X.Coefficients = Me.Add(o, p)
+                    result.X.Coefficients = Me.Add(o, slope)
                     o = Square(first.X.Coefficients)
-                    q = Multiply(p, result.X.Coefficients)
+                    q = Multiply(slope, result.X.Coefficients)
                     r = Me.Add(o, q)
                     Me.Reduce(r)
                     result.Y.Coefficients = Me.Add(r, result.X.Coefficients)
@@ -127,15 +127,15 @@ Friend Class EllipticCurve
             Else
                 q = Inverse(o)
                 o = Me.Add(first.Y.Coefficients, second.Y.Coefficients)
-                p = Multiply(o, q)
-                Me.Reduce(p)
-                o = Square(p)
+                slope = Multiply(o, q)
+                Me.Reduce(slope)
+                o = Square(slope)
                 Me.Reduce(o)
-                q = Me.Add(o, p)
+                q = Me.Add(o, slope)
                 o = Me.Add(q, first.X.Coefficients)
                 result.X.Coefficients = Me.Add(o, second.X.Coefficients)
                 o = Me.Add(first.X.Coefficients, result.X.Coefficients)
-                q = Multiply(p, o)
+                q = Multiply(slope, o)
                 Me.Reduce(q)
                 o = Me.Add(q, result.X.Coefficients)
                 result.Y.Coefficients = Me.Add(o, first.Y.Coefficients)

@@ -211,58 +211,58 @@ Friend Class CurveParameterSearch : Implements System.ICloneable
     End Function
 #End Region
 #Region " Parameter Search"
-    Public Function FindParameters(ByVal l As UInt32, ByVal FG As Global.j.i.i.j.j.CurveParameters) As Boolean
-        Dim e As UInt32 = 1UI
-        If orderTable Is Nothing OrElse (l < 3UI OrElse Not CurveParameterSearch.IsPrime(l) OrElse bitLength Mod l = 0UI) Then Return False
+    Public Function FindParameters(ByVal degree As UInt32, ByVal parameters As Global.j.i.i.j.j.CurveParameters) As Boolean
+        Dim exponent As UInt32 = 1UI
+        If orderTable Is Nothing OrElse (degree < 3UI OrElse Not CurveParameterSearch.IsPrime(degree) OrElse bitLength Mod degree = 0UI) Then Return False
 
         Do
-            If Not CurveParameterSearch.IsIrreducible(CType(1UI, Global.j.j.j.i.BigInteger) + Global.j.j.j.i.BigInteger.FromBit(e) + Global.j.j.j.i.BigInteger.FromBit(l)) Then
-                e += 1UI
-                If e <= l \ 2UI Then Continue Do
+            If Not CurveParameterSearch.IsIrreducible(CType(1UI, Global.j.j.j.i.BigInteger) + Global.j.j.j.i.BigInteger.FromBit(exponent) + Global.j.j.j.i.BigInteger.FromBit(degree)) Then
+                exponent += 1UI
+                If exponent <= degree \ 2UI Then Continue Do
                 Return False
             End If
             Exit Do
         Loop
 
-        Dim n As Global.j.j.j.i.BigInteger = CType(1000UI, Global.j.j.j.i.BigInteger)
-        Dim o As Boolean = False
-        Dim t As UInt32 = minimumOrder
-        While t <= maximumOrder
-            Dim g As UInt32 = bitLength * l
+        Dim lowerBound As Global.j.j.j.i.BigInteger = CType(1000UI, Global.j.j.j.i.BigInteger)
+        Dim found As Boolean = False
+        Dim order As UInt32 = minimumOrder
+        While order <= maximumOrder
+            Dim totalBits As UInt32 = bitLength * degree
 
-            Dim r As UInt32 = orderTable(CInt(t - minimumOrder))
-            If r <> 0UI Then
-                Dim f As Global.j.j.j.i.BigInteger = Global.j.j.j.i.BigInteger.FromBit(bitLength)
-                Dim h As Global.j.j.j.i.BigInteger = Global.j.j.j.i.BigInteger.FromBit(g) + CType(1UI, Global.j.j.j.i.BigInteger) - Global.j.i.i.j.i.EllipticCurve.LucasSequence(f - CType(t - 1UI, Global.j.j.j.i.BigInteger), f, l)
-                h /= CType(t, Global.j.j.j.i.BigInteger)
-                Dim u As Global.j.j.j.i.BigInteger = CType(1UI, Global.j.j.j.i.BigInteger)
-                Dim v As Global.j.j.j.i.BigInteger = smallPrimeProduct
+            Dim coefficient As UInt32 = orderTable(CInt(order - minimumOrder))
+            If coefficient <> 0UI Then
+                Dim fieldSize As Global.j.j.j.i.BigInteger = Global.j.j.j.i.BigInteger.FromBit(bitLength)
+                Dim groupOrder As Global.j.j.j.i.BigInteger = Global.j.j.j.i.BigInteger.FromBit(totalBits) + CType(1UI, Global.j.j.j.i.BigInteger) - Global.j.i.i.j.i.EllipticCurve.LucasSequence(fieldSize - CType(order - 1UI, Global.j.j.j.i.BigInteger), fieldSize, degree)
+                groupOrder /= CType(order, Global.j.j.j.i.BigInteger)
+                Dim cofactor As Global.j.j.j.i.BigInteger = CType(1UI, Global.j.j.j.i.BigInteger)
+                Dim factor As Global.j.j.j.i.BigInteger = smallPrimeProduct
                 Do
-                    v = Global.j.j.j.i.BigInteger.Gcd(h, v)
-                    If v = CType(1UI, Global.j.j.j.i.BigInteger) Then
-                        If Not Global.j.j.i.j.i.Primes.IsProbablePrime(h) OrElse Global.j.i.i.j.i.EllipticCurve.CheckOrder(10UI, Global.j.j.j.i.BigInteger.FromBit(g), h) = 0 Then
+                    factor = Global.j.j.j.i.BigInteger.Gcd(groupOrder, factor)
+                    If factor = CType(1UI, Global.j.j.j.i.BigInteger) Then
+                        If Not Global.j.j.i.j.i.Primes.IsProbablePrime(groupOrder) OrElse Global.j.i.i.j.i.EllipticCurve.CheckOrder(10UI, Global.j.j.j.i.BigInteger.FromBit(totalBits), groupOrder) = 0 Then
                             Exit Do
                         End If
-                        FG.FieldBits = bitLength
-                        FG.Degree = l
-                        FG.Exponent = e
-                        FG.ReductionTerms = reductionTerms
-                        FG.OrderIndex = r
-                        FG.OrderStep = (t - minimumOrder) \ 2UI
-                        FG.Cofactor = CUInt(u)
-                        o = True
-                        n = h
-                        If FG.Cofactor <> 1UI Then Exit Do
+                        parameters.FieldBits = bitLength
+                        parameters.Degree = degree
+                        parameters.Exponent = exponent
+                        parameters.ReductionTerms = reductionTerms
+                        parameters.OrderIndex = coefficient
+                        parameters.OrderStep = (order - minimumOrder) \ 2UI
+                        parameters.Cofactor = CUInt(cofactor)
+                        found = True
+                        lowerBound = groupOrder
+                        If parameters.Cofactor <> 1UI Then Exit Do
                         Return True
                     End If
-                    u *= v
-                    If u > CType(65535UI, Global.j.j.j.i.BigInteger) Then Exit Do
-                    h /= v
-                Loop Until h <= n
+                    cofactor *= factor
+                    If cofactor > CType(65535UI, Global.j.j.j.i.BigInteger) Then Exit Do
+                    groupOrder /= factor
+                Loop Until groupOrder <= lowerBound
             End If
-            t += 1UI
+            order += 1UI
         End While
-        Return o
+        Return found
     End Function
 #End Region
 
@@ -291,27 +291,27 @@ Friend Class CurveParameters : Implements System.ICloneable
     ''' <summary>
     ''' Copy Constructor
     ''' </summary>
-    ''' <param name="o">Instance of object to copy</param>
-    Protected Sub New(ByVal o As CurveParameters)
-        FieldBits = o.FieldBits
-        Degree = o.Degree
-        Exponent = o.Exponent
-        ReductionTerms = o.ReductionTerms
-        OrderIndex = o.OrderIndex
-        OrderStep = o.OrderStep
-        Cofactor = o.Cofactor
-        GroupOrder = o.GroupOrder
-        BasePoint = o.BasePoint
+    ''' <param name="source">Instance of object to copy</param>
+    Protected Sub New(ByVal source As CurveParameters)
+        FieldBits = source.FieldBits
+        Degree = source.Degree
+        Exponent = source.Exponent
+        ReductionTerms = source.ReductionTerms
+        OrderIndex = source.OrderIndex
+        OrderStep = source.OrderStep
+        Cofactor = source.Cofactor
+        GroupOrder = source.GroupOrder
+        BasePoint = source.BasePoint
     End Sub
 
-    Public Sub New(ByVal m As UInt32, ByVal d As UInt32, ByVal c As UInt32, ByVal s As UInt32, ByVal r As UInt32, ByVal k As UInt32, ByVal P As UInt32)
+    Public Sub New(ByVal m As UInt32, ByVal d As UInt32, ByVal c As UInt32, ByVal s As UInt32, ByVal r As UInt32, ByVal k As UInt32, ByVal h As UInt32)
         FieldBits = m
         Degree = d
         Exponent = c
         ReductionTerms = s
         OrderIndex = r
         OrderStep = k
-        Cofactor = P
+        Cofactor = h
     End Sub
 #End Region
 

@@ -7,70 +7,70 @@ Namespace j.i.j.i.i
 ''' </summary>
 Friend NotInheritable Class KeyUtilities
 
-    Public Shared Sub GenerateKeyPair(ByVal e As KeyUtilities.KeyStrength, <Out()> ByRef i As Global.j.j.i.i.i.Key, <Out()> ByRef n As Global.j.j.i.i.i.Key)
-        Dim f As New Global.j.i.j.i.j.CurveSigner(CInt(e))
-        i = New Global.j.j.i.i.i.Key : i.SetStrength(e) : i.SetValue(f.RandomScalar())
-        n = New Global.j.j.i.i.i.Key : n.SetStrength(e) : n.SetValue(f.ComputePublicKey(i.GetValue()))
+    Public Shared Sub GenerateKeyPair(ByVal strength As KeyUtilities.KeyStrength, <Out()> ByRef privateKey As Global.j.j.i.i.i.Key, <Out()> ByRef publicKey As Global.j.j.i.i.i.Key)
+        Dim signer As New Global.j.i.j.i.j.CurveSigner(CInt(strength))
+        privateKey = New Global.j.j.i.i.i.Key : privateKey.SetStrength(strength) : privateKey.SetValue(signer.RandomScalar())
+        publicKey = New Global.j.j.i.i.i.Key : publicKey.SetStrength(strength) : publicKey.SetValue(signer.ComputePublicKey(privateKey.GetValue()))
     End Sub
 
     ''' <summary>
     ''' Converts an array of words to its byte representation, least significant byte first.
     ''' </summary>
-    ''' <param name="e">The array to convert.</param>
-    ''' <param name="i">The bit length.</param>
-    ''' <param name="n">Returns the byte array.</param>
-    Public Shared Sub WordsToBytes(ByVal e() As UInt32, ByVal i As UInt32, <Out()> ByRef n() As Byte)
-        Dim f As Int32 = (CInt(i) + 7) >> 3
-        n = New Byte(f - 1) {}
-        Dim p As Int32 = 0
-        Dim q As Int32 = 0
+    ''' <param name="words">The array to convert.</param>
+    ''' <param name="bits">The bit length.</param>
+    ''' <param name="bytes">Returns the byte array.</param>
+    Public Shared Sub WordsToBytes(ByVal words() As UInt32, ByVal bits As UInt32, <Out()> ByRef bytes() As Byte)
+        Dim length As Int32 = (CInt(bits) + 7) >> 3
+        bytes = New Byte(length - 1) {}
+        Dim byteIndex As Int32 = 0
+        Dim wordIndex As Int32 = 0
 
-        Dim z As UInt32
-        If (f > 3) Then
-            While p < (f - 3)
-                z = If(q < e.Length, e(q), 0UI)
-                n(p + 3) = CByte(z >> 24)
-                n(p + 2) = CByte((z >> 16) And &HFFUI)
-                n(p + 1) = CByte((z >> 8) And &HFFUI)
-                n(p) = CByte(z And &HFFUI)
-                p += 4
-                q += 1
+        Dim word As UInt32
+        If (length > 3) Then
+            While byteIndex < (length - 3)
+                word = If(wordIndex < words.Length, words(wordIndex), 0UI)
+                bytes(byteIndex + 3) = CByte(word >> 24)
+                bytes(byteIndex + 2) = CByte((word >> 16) And &HFFUI)
+                bytes(byteIndex + 1) = CByte((word >> 8) And &HFFUI)
+                bytes(byteIndex) = CByte(word And &HFFUI)
+                byteIndex += 4
+                wordIndex += 1
             End While
         End If
-        z = If(q < e.Length, e(q), 0UI)
-        If p < f Then n(p) = CByte(z And &HFFUI)
-        p += 1
-        If p < f Then n(p) = CByte((z >> 8) And &HFFUI)
-        p += 1
-        If p < f Then n(p) = CByte((z >> 16) And &HFFUI)
+        word = If(wordIndex < words.Length, words(wordIndex), 0UI)
+        If byteIndex < length Then bytes(byteIndex) = CByte(word And &HFFUI)
+        byteIndex += 1
+        If byteIndex < length Then bytes(byteIndex) = CByte((word >> 8) And &HFFUI)
+        byteIndex += 1
+        If byteIndex < length Then bytes(byteIndex) = CByte((word >> 16) And &HFFUI)
     End Sub
 
     ''' <summary>
     ''' Converts a section of a byte array to an array of words, least significant byte first.
     ''' </summary>
-    ''' <param name="e">The array to convert.</param>
-    ''' <param name="i">The position to start in <paramref name="e"/>.</param>
-    ''' <param name="n">The length of the section to convert.</param>
-    ''' <param name="o">Returns the array containing the converted section.</param>
-    Public Shared Sub BytesToWords(ByVal e() As Byte, ByVal i As Int32, ByVal n As Int32, <Out()> ByRef o() As UInt32)
-        Dim p As Int32 = (n + 4 - 1) \ 4
-        o = New UInt32(p - 1) {}
-        Dim q As Int32 = 0
-        Dim r As Int32 = i
-        While q < p - 1
-            o(q) = (CUInt(e(r + 3)) << 24) Or (CUInt(e(r + 2)) << 16) Or (CUInt(e(r + 1)) << 8) Or e(r)
-            q += 1
-            r += 4
+    ''' <param name="bytes">The array to convert.</param>
+    ''' <param name="start">The position to start in <paramref name="bytes"/>.</param>
+    ''' <param name="count">The length of the section to convert.</param>
+    ''' <param name="words">Returns the array containing the converted section.</param>
+    Public Shared Sub BytesToWords(ByVal bytes() As Byte, ByVal start As Int32, ByVal count As Int32, <Out()> ByRef words() As UInt32)
+        Dim wordCount As Int32 = (count + 4 - 1) \ 4
+        words = New UInt32(wordCount - 1) {}
+        Dim wordIndex As Int32 = 0
+        Dim byteIndex As Int32 = start
+        While wordIndex < wordCount - 1
+            words(wordIndex) = (CUInt(bytes(byteIndex + 3)) << 24) Or (CUInt(bytes(byteIndex + 2)) << 16) Or (CUInt(bytes(byteIndex + 1)) << 8) Or bytes(byteIndex)
+            wordIndex += 1
+            byteIndex += 4
         End While
-        o(p - 1) = 0UI
-        Dim s As Int32 = (i + n)
-        If r < s Then o(p - 1) = e(r)
-        r += 1
-        If r < s Then o(p - 1) = o(p - 1) Or (CUInt(e(r)) << 8)
-        r += 1
-        If r < s Then o(p - 1) = o(p - 1) Or (CUInt(e(r)) << 16)
-        r += 1
-        If r < s Then o(p - 1) = o(p - 1) Or (CUInt(e(r)) << 24)
+        words(wordCount - 1) = 0UI
+        Dim finish As Int32 = (start + count)
+        If byteIndex < finish Then words(wordCount - 1) = bytes(byteIndex)
+        byteIndex += 1
+        If byteIndex < finish Then words(wordCount - 1) = words(wordCount - 1) Or (CUInt(bytes(byteIndex)) << 8)
+        byteIndex += 1
+        If byteIndex < finish Then words(wordCount - 1) = words(wordCount - 1) Or (CUInt(bytes(byteIndex)) << 16)
+        byteIndex += 1
+        If byteIndex < finish Then words(wordCount - 1) = words(wordCount - 1) Or (CUInt(bytes(byteIndex)) << 24)
     End Sub
 
     Friend Enum KeyStrength As Integer

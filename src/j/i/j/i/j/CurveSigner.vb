@@ -15,27 +15,27 @@ Friend Class CurveSigner
         Me.New(parameterTable(level))
     End Sub
 
-    Public Sub New(ByVal dfg As Global.j.i.i.j.j.CurveParameters)
-        MyBase.New(dfg)
+    Public Sub New(ByVal parameters As Global.j.i.i.j.j.CurveParameters)
+        MyBase.New(parameters)
         CurveSigner.orderBits = GroupOrder.BitLength()
     End Sub
 
 
     Shared Sub New()
         CurveSigner.randomSource = System.Security.Cryptography.RandomNumberGenerator.Create()
-        Dim hl As Global.j.i.i.j.j.CurveParameters() = New Global.j.i.i.j.j.CurveParameters(9) {}
-        '      m, d, c, s, r, k
-        hl(0) = New Global.j.i.i.j.j.CurveParameters(9UI, 7UI, 1UI, 17UI, 43UI, 48UI, 1UI)
-        hl(1) = New Global.j.i.i.j.j.CurveParameters(12UI, 7UI, 1UI, 83UI, 2049UI, 10UI, 1UI)
-        hl(2) = New Global.j.i.i.j.j.CurveParameters(13UI, 7UI, 1UI, 27UI, 124UI, 52UI, 1UI)
-        hl(3) = New Global.j.i.i.j.j.CurveParameters(15UI, 7UI, 1UI, 3UI, 977UI, 110UI, 1UI)
-        hl(4) = New Global.j.i.i.j.j.CurveParameters(16UI, 7UI, 1UI, 45UI, 2902UI, 6UI, 1UI)
-        hl(5) = New Global.j.i.i.j.j.CurveParameters(10UI, 11UI, 2UI, 9UI, 139UI, 34UI, 1UI)
-        hl(6) = New Global.j.i.i.j.j.CurveParameters(12UI, 11UI, 2UI, 83UI, 2083UI, 66UI, 1UI)
-        hl(7) = New Global.j.i.i.j.j.CurveParameters(13UI, 11UI, 2UI, 27UI, 773UI, 48UI, 1UI)
-        hl(8) = New Global.j.i.i.j.j.CurveParameters(14UI, 11UI, 2UI, 43UI, 146UI, 40UI, 1UI)
-        hl(9) = New Global.j.i.i.j.j.CurveParameters(10UI, 17UI, 3UI, 9UI, 48UI, 28UI, 1UI)
-        CurveSigner.parameterTable = hl
+        Dim table As Global.j.i.i.j.j.CurveParameters() = New Global.j.i.i.j.j.CurveParameters(9) {}
+        '      m, d, c, s, r, k, h
+        table(0) = New Global.j.i.i.j.j.CurveParameters(9UI, 7UI, 1UI, 17UI, 43UI, 48UI, 1UI)
+        table(1) = New Global.j.i.i.j.j.CurveParameters(12UI, 7UI, 1UI, 83UI, 2049UI, 10UI, 1UI)
+        table(2) = New Global.j.i.i.j.j.CurveParameters(13UI, 7UI, 1UI, 27UI, 124UI, 52UI, 1UI)
+        table(3) = New Global.j.i.i.j.j.CurveParameters(15UI, 7UI, 1UI, 3UI, 977UI, 110UI, 1UI)
+        table(4) = New Global.j.i.i.j.j.CurveParameters(16UI, 7UI, 1UI, 45UI, 2902UI, 6UI, 1UI)
+        table(5) = New Global.j.i.i.j.j.CurveParameters(10UI, 11UI, 2UI, 9UI, 139UI, 34UI, 1UI)
+        table(6) = New Global.j.i.i.j.j.CurveParameters(12UI, 11UI, 2UI, 83UI, 2083UI, 66UI, 1UI)
+        table(7) = New Global.j.i.i.j.j.CurveParameters(13UI, 11UI, 2UI, 27UI, 773UI, 48UI, 1UI)
+        table(8) = New Global.j.i.i.j.j.CurveParameters(14UI, 11UI, 2UI, 43UI, 146UI, 40UI, 1UI)
+        table(9) = New Global.j.i.i.j.j.CurveParameters(10UI, 17UI, 3UI, 9UI, 48UI, 28UI, 1UI)
+        CurveSigner.parameterTable = table
     End Sub
 
     ''' <summary>
@@ -64,66 +64,66 @@ Friend Class CurveSigner
         Return scalar
     End Function
 
-    Public Function ComputePublicKey(ByVal a As Global.j.j.j.i.BigInteger) As Global.j.j.j.i.BigInteger
-        Dim exp As Global.j.j.j.i.BigInteger = a
+    Public Function ComputePublicKey(ByVal privateKey As Global.j.j.j.i.BigInteger) As Global.j.j.j.i.BigInteger
+        Dim exp As Global.j.j.j.i.BigInteger = privateKey
 
         Return Global.j.i.i.j.i.EllipticCurve.CompressPoint(exp * Me.BasePoint)
     End Function
 
-    Public Function CreateSharedSecret(ByVal m As Global.j.j.j.i.BigInteger, <Out()> ByRef y As Global.j.j.j.i.BigInteger) As Global.j.j.j.i.BigInteger
-        Dim r As Global.j.j.j.i.BigInteger = Me.RandomScalar()
-        y = Global.j.i.i.j.i.EllipticCurve.CompressPoint(r * BasePoint)
-        Return Global.j.i.i.j.i.EllipticCurve.GetX(r * MyBase.DecompressPoint(m))
+    Public Function CreateSharedSecret(ByVal publicKey As Global.j.j.j.i.BigInteger, <Out()> ByRef ephemeralKey As Global.j.j.j.i.BigInteger) As Global.j.j.j.i.BigInteger
+        Dim nonce As Global.j.j.j.i.BigInteger = Me.RandomScalar()
+        ephemeralKey = Global.j.i.i.j.i.EllipticCurve.CompressPoint(nonce * BasePoint)
+        Return Global.j.i.i.j.i.EllipticCurve.GetX(nonce * MyBase.DecompressPoint(publicKey))
     End Function
 
-    Public Function ComputeSharedSecret(ByVal a As Global.j.j.j.i.BigInteger, ByVal m As Global.j.j.j.i.BigInteger) As Global.j.j.j.i.BigInteger
-        Dim j As Global.j.j.i.j.i.CurvePoint = a * MyBase.DecompressPoint(m)
-        Return Global.j.i.i.j.i.EllipticCurve.GetX(j)
+    Public Function ComputeSharedSecret(ByVal privateKey As Global.j.j.j.i.BigInteger, ByVal ephemeralKey As Global.j.j.j.i.BigInteger) As Global.j.j.j.i.BigInteger
+        Dim point As Global.j.j.i.j.i.CurvePoint = privateKey * MyBase.DecompressPoint(ephemeralKey)
+        Return Global.j.i.i.j.i.EllipticCurve.GetX(point)
     End Function
 
-    Public Function SignSchnorr(ByVal a As Global.j.j.j.i.BigInteger, ByVal m As Global.j.j.j.i.BigInteger, ByVal hashFn As HashFunction, ByVal l As UInt32) As Global.j.j.i.i.j.Signature
-        Dim e As New Global.j.j.i.i.j.Signature
-        Dim b As Global.j.j.j.i.BigInteger
+    Public Function SignSchnorr(ByVal message As Global.j.j.j.i.BigInteger, ByVal privateKey As Global.j.j.j.i.BigInteger, ByVal hashFn As HashFunction, ByVal bits As UInt32) As Global.j.j.i.i.j.Signature
+        Dim signature As New Global.j.j.i.i.j.Signature
+        Dim nonce As Global.j.j.j.i.BigInteger
         Do
-            b = Me.RandomScalar()
-            Dim h As Global.j.j.j.i.BigInteger = Global.j.i.i.j.i.EllipticCurve.GetX(b * BasePoint)
-            e.R = If(hashFn IsNot Nothing, hashFn(h + a, GroupOrder) Mod (Global.j.j.j.i.BigInteger.FromBit(l) - CType(1UI, Global.j.j.j.i.BigInteger)), (h + a) Mod GroupOrder)
+            nonce = Me.RandomScalar()
+            Dim commitment As Global.j.j.j.i.BigInteger = Global.j.i.i.j.i.EllipticCurve.GetX(nonce * BasePoint)
+            signature.R = If(hashFn IsNot Nothing, hashFn(commitment + message, GroupOrder) Mod (Global.j.j.j.i.BigInteger.FromBit(bits) - CType(1UI, Global.j.j.j.i.BigInteger)), (commitment + message) Mod GroupOrder)
 
-        Loop While e.R = CType(0UI, Global.j.j.j.i.BigInteger)
+        Loop While signature.R = CType(0UI, Global.j.j.j.i.BigInteger)
 
-        e.S = (b + m * e.R) Mod GroupOrder
+        signature.S = (nonce + privateKey * signature.R) Mod GroupOrder
 
-        Return e
+        Return signature
     End Function
 
-    Public Function VerifySchnorr(ByVal a As Global.j.j.j.i.BigInteger, ByVal h As Global.j.j.i.i.j.Signature, ByVal m As Global.j.j.j.i.BigInteger, ByVal hashFn As HashFunction, ByVal l As UInt32) As Boolean
-        Dim u As Global.j.j.j.i.BigInteger = Global.j.i.i.j.i.EllipticCurve.GetX(h.S * BasePoint - h.R * MyBase.DecompressPoint(m))
+    Public Function VerifySchnorr(ByVal message As Global.j.j.j.i.BigInteger, ByVal signature As Global.j.j.i.i.j.Signature, ByVal publicKey As Global.j.j.j.i.BigInteger, ByVal hashFn As HashFunction, ByVal bits As UInt32) As Boolean
+        Dim commitment As Global.j.j.j.i.BigInteger = Global.j.i.i.j.i.EllipticCurve.GetX(signature.S * BasePoint - signature.R * MyBase.DecompressPoint(publicKey))
 
-        Dim v As Global.j.j.j.i.BigInteger
-        v = If(hashFn IsNot Nothing, hashFn(a + u, GroupOrder) Mod (Global.j.j.j.i.BigInteger.FromBit(l) - CType(1UI, Global.j.j.j.i.BigInteger)), (a + u) Mod GroupOrder)
-        If Not (v = h.R) Then Return False
+        Dim challenge As Global.j.j.j.i.BigInteger
+        challenge = If(hashFn IsNot Nothing, hashFn(message + commitment, GroupOrder) Mod (Global.j.j.j.i.BigInteger.FromBit(bits) - CType(1UI, Global.j.j.j.i.BigInteger)), (message + commitment) Mod GroupOrder)
+        If Not (challenge = signature.R) Then Return False
         Return True
     End Function
 
-    Public Function SignDsa(ByVal a As Global.j.j.j.i.BigInteger, ByVal l As Global.j.j.j.i.BigInteger, ByVal hashFn As HashFunction) As Global.j.j.i.i.j.Signature
-        Dim e As New Global.j.j.i.i.j.Signature
-        Dim y As Global.j.j.j.i.BigInteger
+    Public Function SignDsa(ByVal message As Global.j.j.j.i.BigInteger, ByVal privateKey As Global.j.j.j.i.BigInteger, ByVal hashFn As HashFunction) As Global.j.j.i.i.j.Signature
+        Dim signature As New Global.j.j.i.i.j.Signature
+        Dim nonce As Global.j.j.j.i.BigInteger
         Do
-            y = Me.RandomScalar()
-            Dim h As Global.j.j.j.i.BigInteger = Global.j.i.i.j.i.EllipticCurve.GetX(y * BasePoint)
-            e.R = h Mod GroupOrder
-        Loop While e.R = CType(0UI, Global.j.j.j.i.BigInteger)
-        e.S = Global.j.j.j.i.BigInteger.ModInverse(y, GroupOrder) * (hashFn(a, GroupOrder) + l * e.R) Mod GroupOrder
-        Return e
+            nonce = Me.RandomScalar()
+            Dim commitment As Global.j.j.j.i.BigInteger = Global.j.i.i.j.i.EllipticCurve.GetX(nonce * BasePoint)
+            signature.R = commitment Mod GroupOrder
+        Loop While signature.R = CType(0UI, Global.j.j.j.i.BigInteger)
+        signature.S = Global.j.j.j.i.BigInteger.ModInverse(nonce, GroupOrder) * (hashFn(message, GroupOrder) + privateKey * signature.R) Mod GroupOrder
+        Return signature
     End Function
 
-    Public Function VerifyDsa(ByVal a As Global.j.j.j.i.BigInteger, ByVal h As Global.j.j.i.i.j.Signature, ByVal m As Global.j.j.j.i.BigInteger, ByVal hashFn As HashFunction) As Boolean
-        Dim n As Global.j.j.j.i.BigInteger = Global.j.j.j.i.BigInteger.ModInverse(h.S, GroupOrder)
-        Dim s As Global.j.j.j.i.BigInteger = hashFn(a, GroupOrder) * n Mod GroupOrder
+    Public Function VerifyDsa(ByVal message As Global.j.j.j.i.BigInteger, ByVal signature As Global.j.j.i.i.j.Signature, ByVal publicKey As Global.j.j.j.i.BigInteger, ByVal hashFn As HashFunction) As Boolean
+        Dim w As Global.j.j.j.i.BigInteger = Global.j.j.j.i.BigInteger.ModInverse(signature.S, GroupOrder)
+        Dim u1 As Global.j.j.j.i.BigInteger = hashFn(message, GroupOrder) * w Mod GroupOrder
 
-        Dim t As Global.j.j.j.i.BigInteger = h.R * n Mod GroupOrder
-        Dim c As Global.j.j.j.i.BigInteger = Global.j.i.i.j.i.EllipticCurve.GetX(s * BasePoint + t * MyBase.DecompressPoint(m)) Mod GroupOrder
-        If Not (c = h.R) Then Return False
+        Dim u2 As Global.j.j.j.i.BigInteger = signature.R * w Mod GroupOrder
+        Dim v As Global.j.j.j.i.BigInteger = Global.j.i.i.j.i.EllipticCurve.GetX(u1 * BasePoint + u2 * MyBase.DecompressPoint(publicKey)) Mod GroupOrder
+        If Not (v = signature.R) Then Return False
         Return True
     End Function
 
