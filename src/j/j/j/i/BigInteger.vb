@@ -244,10 +244,10 @@ Namespace j.j.j.i
             Dim bits As UInteger = Me.usedLength
 
             If bits > 0UI Then
-                Dim shift As UInteger = 32UI
+                Dim shift As UInteger = BitsPerDigit
                 Dim top As UInteger = Me.GetDigit(bits - 1UI)
 
-                bits = (bits - 1UI) * 32UI
+                bits = (bits - 1UI) * BitsPerDigit
 
                 Do
                     shift >>= 1
@@ -266,7 +266,7 @@ Namespace j.j.j.i
 
 
         Public Function TestBit(ByVal bit As UInteger) As Integer
-            If (Me.GetDigit(bit \ 32UI) And (1UI << CInt(bit Mod 32UI))) <> 0UI Then
+            If (Me.GetDigit(bit \ BitsPerDigit) And (1UI << CInt(bit Mod BitsPerDigit))) <> 0UI Then
                 Return 1
             End If
 
@@ -366,7 +366,7 @@ Namespace j.j.j.i
 
         Public Sub GetDigits(<System.Runtime.InteropServices.Out()> ByRef values() As UInteger)
             ' Sized from the bit length, so zero gives an empty array.
-            values = New UInteger(CInt((Me.BitLength() + 32UI - 1UI) \ 32UI) - 1) {}
+            values = New UInteger(CInt((Me.BitLength() + BitsPerDigit - 1UI) \ BitsPerDigit) - 1) {}
 
             Dim i As UInteger = 0UI
 
@@ -639,7 +639,7 @@ Namespace j.j.j.i
         ''' the low 8 bits of the second digit.
         ''' </summary>
         Private Sub MultiplyTruncated(ByVal left As BigInteger, ByVal right As BigInteger, ByVal bits As UInteger)
-            Dim size As UInteger = (bits + 32UI - 1UI) \ 32UI
+            Dim size As UInteger = (bits + BitsPerDigit - 1UI) \ BitsPerDigit
 
             Me.EnsureCapacity(size)
 
@@ -680,7 +680,7 @@ Namespace j.j.j.i
                 p += 1UI
             End While
 
-            bits = bits Mod 32UI
+            bits = bits Mod BitsPerDigit
 
             If bits > 0UI Then
                 Me.digits(CInt(size - 1UI)) = Me.digits(CInt(size - 1UI)) And ((1UI << CInt(bits)) - 1UI)
@@ -704,11 +704,11 @@ Namespace j.j.j.i
 
 #Region " BigInteger.ClassSetFunctions "
         Private Sub SetBit(ByVal index As UInteger)
-            Me.SetDigit(index \ 32UI, Me.GetDigit(index \ 32UI) Or (1UI << CInt(index Mod 32UI)))
+            Me.SetDigit(index \ BitsPerDigit, Me.GetDigit(index \ BitsPerDigit) Or (1UI << CInt(index Mod BitsPerDigit)))
         End Sub
 
         Private Sub ClearBit(ByVal index As UInteger)
-            Me.SetDigit(index \ 32UI, Me.GetDigit(index \ 32UI) And Not (1UI << CInt(index Mod 32UI)))
+            Me.SetDigit(index \ BitsPerDigit, Me.GetDigit(index \ BitsPerDigit) And Not (1UI << CInt(index Mod BitsPerDigit)))
         End Sub
 
 #End Region
@@ -746,7 +746,7 @@ Namespace j.j.j.i
             For i As UInteger = 0UI To Me.usedLength
                 Dim digit As UInteger = Me.GetDigit(i)
 
-                Me.SetDigit(i, CType(((digit << 1) + overflow), UInteger))
+                Me.SetDigit(i, (digit << 1) + overflow)
                 overflow = (digit >> 31)
             Next i
         End Sub
@@ -776,8 +776,8 @@ Namespace j.j.j.i
         End Function
 
         Private Sub ShiftRightBits(ByVal sh As UInteger)
-            Dim index As UInteger = sh \ 32UI
-            sh = sh Mod 32UI
+            Dim index As UInteger = sh \ BitsPerDigit
+            sh = sh Mod BitsPerDigit
 
             Dim i As UInteger = 0UI
 
@@ -788,7 +788,7 @@ Namespace j.j.j.i
                 ' would then shift by nothing and add the whole next digit.
                 If sh > 0UI Then
                     temp >>= CInt(sh)
-                    temp += Me.GetDigit(i + index + 1UI) << (32 - CInt(sh))
+                    temp += Me.GetDigit(i + index + 1UI) << CInt(BitsPerDigit - sh)
                 End If
 
                 Me.SetDigit(i, temp)

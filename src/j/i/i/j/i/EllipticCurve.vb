@@ -16,7 +16,7 @@ Friend Class EllipticCurve
 
 #Region " Constructors"
     Protected Sub New(ByVal source As EllipticCurve)
-        MyBase.New(DirectCast(source, Global.j.i.j.j.i.BinaryField))
+        MyBase.New(source)
         If source.BasePoint IsNot Nothing Then
             BasePoint = DirectCast(source.BasePoint.Clone(), Global.j.j.i.j.i.CurvePoint)
         End If
@@ -101,10 +101,10 @@ Friend Class EllipticCurve
         ElseIf second.X.Coefficients(0) + second.Y.Coefficients(0) = 0UI Then
             result = first
         Else
-            Dim slope(385) As UInteger
-            Dim o(385) As UInteger
-            Dim q(385) As UInteger
-            Dim r(385) As UInteger
+            Dim slope(ElementSize - 1) As UInteger
+            Dim o(ElementSize - 1) As UInteger
+            Dim q(ElementSize - 1) As UInteger
+            Dim r(ElementSize - 1) As UInteger
             o = Me.Add(first.X.Coefficients, second.X.Coefficients)
             If o(0) = 0UI Then
                 If Global.j.i.j.j.i.BinaryField.AreEqual(first.Y.Coefficients, second.Y.Coefficients) Then
@@ -193,7 +193,7 @@ Friend Class EllipticCurve
             point.Y.Coefficients(0) = 0UI
             If rightSide.Coefficients(0) <> 0UI Then
                 Dim quotient As Global.j.i.j.j.i.FieldElement
-                Dim root As New Global.j.i.j.j.i.FieldElement(DirectCast(Me, Global.j.i.j.j.i.BinaryField))
+                Dim root As New Global.j.i.j.j.i.FieldElement(Me)
                 quotient = rightSide / SquareElement(point.X)
                 If Trace(quotient.Coefficients) <> 0 Then
                     Return 0
