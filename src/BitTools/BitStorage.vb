@@ -314,8 +314,7 @@ Namespace BitTools
         ''' Fill the rest of the current byte with zero bits.
         ''' </summary>
         Public Sub Align()
-            Dim zero As Byte() = New Byte(0) {}
-            Dim padding As Byte() = zero
+            Dim padding As Byte() = New Byte(0) {}
             ' At most 7 bits are written, so one zero byte is enough as source. Pointer 11 writes
             ' 5 bits and ends at 16.
             If (bitsPointer And 7) > 0 Then

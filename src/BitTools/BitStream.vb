@@ -99,9 +99,7 @@ Namespace BitTools
             While bitsLeft > 0
                 ' Keeps the used high bits of the current byte and puts the top neededbits of the
                 ' source byte below them.
-                Dim element As Byte = CByte((bitsBuffer(bytePosition) And leftMasks(leftoverBitsPerByte)) Or (data(bufferOffset) >> leftoverBitsPerByte))
-
-                bitsBuffer(bytePosition) = element
+                bitsBuffer(bytePosition) = CByte((bitsBuffer(bytePosition) And leftMasks(leftoverBitsPerByte)) Or (data(bufferOffset) >> leftoverBitsPerByte))
 
                 bitsLeft = If(bitsLeft > neededbits, bitsLeft - neededbits, 0)
                 If bitsLeft > 0 Then
@@ -128,17 +126,15 @@ Namespace BitTools
         ''' <param name="value">32-bit unsigned integer to write</param>
         ''' <returns>Number of bits really written</returns>
         Public Function Write(ByVal value As UInteger) As Integer
-            Dim b1(3) As Byte
-            Dim b2 As Byte()
+            Dim bytes(3) As Byte
 
             ' Most significant byte first: &H12345678 is written as &H12, &H34, &H56, &H78.
-            b1(0) = CByte(value >> 24)
-            b1(1) = CByte((value >> 16) And &HFFUI)
-            b1(2) = CByte((value >> 8) And &HFFUI)
-            b1(3) = CByte(value And &HFFUI)
-            b2 = b1
+            bytes(0) = CByte(value >> 24)
+            bytes(1) = CByte((value >> 16) And &HFFUI)
+            bytes(2) = CByte((value >> 8) And &HFFUI)
+            bytes(3) = CByte(value And &HFFUI)
 
-            Return Write(b2, 32)
+            Return Write(bytes, 32)
         End Function
 
         ''' <summary>
@@ -147,14 +143,12 @@ Namespace BitTools
         ''' <param name="value">16-bit unsigned integer</param>
         ''' <returns>Number of bits really written</returns>
         Public Function Write(ByVal value As UShort) As Integer
-            Dim b1(1) As Byte
-            Dim b2 As Byte()
+            Dim bytes(1) As Byte
 
-            b1(0) = CByte(value >> 8)
-            b1(1) = CByte(value And &HFFUS)
-            b2 = b1
+            bytes(0) = CByte(value >> 8)
+            bytes(1) = CByte(value And &HFFUS)
 
-            Return Write(b2, 16)
+            Return Write(bytes, 16)
         End Function
 
 #End Region
@@ -185,9 +179,7 @@ Namespace BitTools
                 bitsLeft = If(bitsLeft > leftoverBitsPerByte, bitsLeft - leftoverBitsPerByte, 0)
                 If bitsLeft > 0 Then
                     bytePosition += 1
-                    Dim bytex As Byte = data(bufferOffset)
-                    bytex = CByte(bytex Or (CInt(bitsBuffer(bytePosition)) >> leftoverBitsPerByte))
-                    data(bufferOffset) = bytex
+                    data(bufferOffset) = CByte(data(bufferOffset) Or (CInt(bitsBuffer(bytePosition)) >> leftoverBitsPerByte))
                     bitsLeft = If(bitsLeft > neededbits, bitsLeft - neededbits, 0)
                 End If
                 bufferOffset += 1

@@ -65,9 +65,7 @@ Friend Class CurveSigner
     End Function
 
     Public Function ComputePublicKey(ByVal privateKey As Global.j.j.j.i.BigInteger) As Global.j.j.j.i.BigInteger
-        Dim exp As Global.j.j.j.i.BigInteger = privateKey
-
-        Return Global.j.i.i.j.i.EllipticCurve.CompressPoint(exp * Me.BasePoint)
+        Return Global.j.i.i.j.i.EllipticCurve.CompressPoint(privateKey * Me.BasePoint)
     End Function
 
     Public Function CreateSharedSecret(ByVal publicKey As Global.j.j.j.i.BigInteger, <Out()> ByRef ephemeralKey As Global.j.j.j.i.BigInteger) As Global.j.j.j.i.BigInteger
@@ -77,8 +75,7 @@ Friend Class CurveSigner
     End Function
 
     Public Function ComputeSharedSecret(ByVal privateKey As Global.j.j.j.i.BigInteger, ByVal ephemeralKey As Global.j.j.j.i.BigInteger) As Global.j.j.j.i.BigInteger
-        Dim point As Global.j.j.i.j.i.CurvePoint = privateKey * MyBase.DecompressPoint(ephemeralKey)
-        Return Global.j.i.i.j.i.EllipticCurve.GetX(point)
+        Return Global.j.i.i.j.i.EllipticCurve.GetX(privateKey * MyBase.DecompressPoint(ephemeralKey))
     End Function
 
     Public Function SignSchnorr(ByVal message As Global.j.j.j.i.BigInteger, ByVal privateKey As Global.j.j.j.i.BigInteger, ByVal hashFn As HashFunction, ByVal bits As UInt32) As Global.j.j.i.i.j.Signature
